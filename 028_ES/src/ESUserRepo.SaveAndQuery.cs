@@ -434,7 +434,7 @@ public partial class ESUserRepo : BOSet
         string key = Pubfunc.MD5_Str1("<MAIL_API_KEY>");
         string timeStamp = Pubfunc.GetTimeStamp();
         account = (m_oConnState.db + "_" + userId).ToLower() + "@mailhost.example";
-        pswd = "<MAIL_PWD_PREFIX>" + timeStamp;
+        pswd = "<MAIL_PWD_PREFIX>" + Pubfunc.RandomNumber();
         // The signature is the MD5 of the query text with the timestamp and the hashed key
         // appended, so it is only valid with the same timestamp sent in the URL.
         string sign = String.Format("action=createUser&appid=<MAIL_APP_ID>&email={0}&time={1}{2}", account, timeStamp, key);
