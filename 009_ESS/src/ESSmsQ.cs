@@ -260,7 +260,7 @@ public class ESSmsQ : BOSet
     [MethodImpl(MethodImplOptions.NoInlining)]
     protected void _SetBO_SmQRecv_Bak(CESType_SmRecv recvSm, int index = 0)
     {
-        BOTable oSubTable = SubTable("Sm" + ESConsts_TableNames.CommonName + "Q" + ESConsts_TableNames.ReceiveBak);
+        BOTable oSubTable = SubTable("Sm" + ESConsts_TableNames.CommonName + "RecvQ");
 
         // Same key handling as the send archive. The receive object's SmId_0 selects the original
         // key.
@@ -885,16 +885,16 @@ public class ESSmsQ : BOSet
         {
             ClearValuesAndFilter();
             BeginTrans(ref oldTrans);
-            BOTable subTable = SubTable("Sm" + ESConsts_TableNames.CommonName + "Q" + ESConsts_TableNames.ReceiveBak);
-            // The receive row is written again into the same receive table before rows with its
-            // SmId are deleted, all in one transaction.
+            BOTable subTable = SubTable("Sm" + ESConsts_TableNames.CommonName + "RecvQ");
+            // The receive row is archived before the queue rows with its SmId are deleted, all in
+            // one transaction.
             _SetBO_SmQRecv_Bak(recvSm);
             Boolean re = subTable.Add2DB();
             if (!re)
             {
                 ThrowError(subTable.ErrInfo);
             }
-            // SubTable is fetched again so the delete uses a fresh filter on the same table.
+            // The delete runs on the receive queue itself.
             subTable = SubTable("Sm" + ESConsts_TableNames.CommonName + "Q" + ESConsts_TableNames.ReceiveBak);
             subTable.SetFilter("SmId", recvSm.SmId);
             re = subTable.Delete(true, 0, -1);
