@@ -248,7 +248,7 @@ namespace EsWeb.Controllers
         /// <exception cref="FileNotFoundException"></exception>
         public ApiResult SaveMultiFiles(string key, List<string> list)
         {
-            if (string.IsNullOrEmpty(key) || !Directory.Exists(st.loginInfo.workDir + Path.DirectorySeparatorChar + key))
+            if (string.IsNullOrEmpty(key) || !TmpDesignController.IsInsideFolder(st.loginInfo.workDir, Path.Combine(st.loginInfo.workDir, key)) || !Directory.Exists(st.loginInfo.workDir + Path.DirectorySeparatorChar + key))
             {
                 throw new FileNotFoundException();
             }
@@ -258,7 +258,7 @@ namespace EsWeb.Controllers
             foreach (var item in list)
             {
                 var source = Path.Combine(st.loginInfo.workDir, key, item + "_");
-                if (System.IO.File.Exists(source))
+                if (TmpDesignController.IsInsideFolder(st.loginInfo.workDir, source) && System.IO.File.Exists(source))
                 {
                     zip.Add(new MSDataSource(new FileStream(source, FileMode.Open)), item, CompressionMethod.Stored, true);
                 }
@@ -293,7 +293,7 @@ namespace EsWeb.Controllers
         public ActionResult DownloadMultiFile(string key, string name)
         {
             var fileName = Path.Combine(st.loginInfo.workDir, key, name + "_");
-            if (!System.IO.File.Exists(fileName))
+            if (!TmpDesignController.IsInsideFolder(st.loginInfo.workDir, fileName) || !System.IO.File.Exists(fileName))
             {
                 throw new FileNotFoundException();
             }
@@ -310,6 +310,10 @@ namespace EsWeb.Controllers
             if (string.IsNullOrEmpty(key))
             {
                 key = "t" + DateTime.Now.Ticks;
+            }
+            if (!TmpDesignController.IsInsideFolder(st.loginInfo.workDir, Path.Combine(st.loginInfo.workDir, key)))
+            {
+                return Api(-1, @"forbidden 403", null, 403);
             }
             if (!Directory.Exists(st.loginInfo.workDir + Path.DirectorySeparatorChar + key))
             {

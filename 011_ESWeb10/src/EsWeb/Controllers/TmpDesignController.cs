@@ -393,7 +393,7 @@ namespace EsWeb.Controllers
         #endregion
        
 
-        private static bool IsInsideFolder(string folder, string path)
+        internal static bool IsInsideFolder(string folder, string path)
         {
             // A trailing separator is added to the base folder before the prefix test. With root
             // C:\chart\abc, the path C:\chart\abcd\x then fails, because "C:\chart\abcd\x" does
