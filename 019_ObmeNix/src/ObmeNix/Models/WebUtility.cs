@@ -285,7 +285,7 @@ namespace ObmeNix.Models
         #region 文件访问
 
         /// <summary>
-        /// 从url下载文件
+        /// 从url下载文件。只下载外部服务器上的文件：地址（及其转向的地址）指向本机或内部网络的，不下载，返回错误
         /// </summary>
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
         public static string DownloadFile(string url, string fileSpec)
@@ -301,11 +301,15 @@ namespace ObmeNix.Models
 
             try
             {
+                if (!_IsExternalUrl(url))
+                    return "不从内部地址下载文件:" + url;
                 using (req.GetResponse())
                 {
                     HttpWebResponse res = (HttpWebResponse)req.GetResponse();
                     
                     targetURI = res.ResponseUri.ToString();
+                    if (!_IsExternalUrl(targetURI))
+                        return "不从内部地址下载文件:" + targetURI;
                     WebClient oWC = new WebClient();
                     oWC.DownloadFile(targetURI, fileSpec);
                 }
@@ -315,6 +319,24 @@ namespace ObmeNix.Models
                 error = ee.Message;
             }
             return error;
+        }
+
+        /// <summary>http(s)地址，其主机只解析到外部地址（不是本机、内部网络或链路本地地址）</summary>
+        private static bool _IsExternalUrl(string url)
+        {
+            Uri uri;
+            if (!Uri.TryCreate(url, UriKind.Absolute, out uri) || (uri.Scheme != Uri.UriSchemeHttp && uri.Scheme != Uri.UriSchemeHttps))
+                return false;
+            foreach (IPAddress ip in Dns.GetHostAddresses(uri.DnsSafeHost))
+            {
+                IPAddress a = ip.IsIPv4MappedToIPv6 ? ip.MapToIPv4() : ip;
+                byte[] b = a.GetAddressBytes();
+                if (IPAddress.IsLoopback(a) || a.IsIPv6LinkLocal || a.IsIPv6SiteLocal || a.Equals(IPAddress.IPv6Any) || (b.Length == 16 && (b[0] & 0xFE) == 0xFC)
+                    || (b.Length == 4 && (b[0] == 0 || b[0] == 10 || (b[0] == 100 && (b[1] & 0xC0) == 64) || (b[0] == 169 && b[1] == 254)
+                        || (b[0] == 172 && (b[1] & 0xF0) == 16) || (b[0] == 192 && b[1] == 168))))
+                    return false;
+            }
+            return true;
         }
         #endregion
 
