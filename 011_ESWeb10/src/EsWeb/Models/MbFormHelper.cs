@@ -741,8 +741,9 @@ namespace EsWeb.Models
 
 					var settingPath = Util.MapPath("~/" + res.path) + Path.DirectorySeparatorChar;
 					// Files are read from the posted path only when that path lies inside the
-					// application root; otherwise only the work directory is searched.
-					var settingPathInApp = _IsInsideDir(Util.MapPath("~/"), settingPath);
+					// user's work directory (where GetMultiFiles unpacks a field's files); otherwise
+					// only the form's work directory is searched.
+					var settingPathInApp = _IsInsideDir(fm.WorkDir, settingPath);
 					var fileName = "";
 					foreach (var file in res.list)
 					{

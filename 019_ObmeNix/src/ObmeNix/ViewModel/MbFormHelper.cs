@@ -167,6 +167,11 @@ namespace ObmeNix.ViewModel
 					}
 
 					string path3 = HttpContext.Current.Server.MapPath(v.path) + @"/";
+					//已有的文件只从临时上传目录（GetMultiFiles解压到的目录）取
+					string tempPath = Path.GetFullPath(HttpContext.Current.Server.MapPath(CSTUploadFilePath.VTempPath)).TrimEnd('/', '\\') + Path.DirectorySeparatorChar;
+					if(!Path.GetFullPath(path3).StartsWith(tempPath, StringComparison.OrdinalIgnoreCase)) {
+						path3 = path1;
+					}
 
 					string text = string.Join(",", v.list.ToArray());
 					string subtext = string.Format(",共{0}个文件", v.list.Count);
