@@ -323,7 +323,7 @@ errhand:
     End Function
 
     ''' <summary>
-    ''' The order matters. m_oDbTables must exist before InitShowGrd looks names up. The chosen grid
+    ''' The order matters. m_oDbTables and m_oCAXTables must exist before InitShowGrd looks names up. The chosen grid
     ''' and m_sExceptDtIds must be filled before InitTree selects the first node, because that
     ''' selection runs ShowTables, which excludes both. InitGrid must add grd's columns before
     ''' GrdCol sets their drop-downs.
@@ -336,6 +336,7 @@ errhand:
         Me.uo_Search.HideResult()
 
         m_oDbTables = SimpleQry.GetTablesForDesigner(g_newConnState.loginInfo.userId, True, False, False)
+        m_oCAXTables = If(m_iCaxType = 0, New ESDBTables, SimpleQry.GetCaxTablesFromXml(CaxFunc.GetCaxDD(m_iCaxType)))
 
         ''获取例外表
         If Not String.IsNullOrEmpty(Me.m_sExceptRtId) Then
@@ -992,6 +993,7 @@ errTrap_Renamed:
         If table Is Nothing Then
             table = m_oCAXTables.Item(dtName)
         End If
+        If table Is Nothing Then Exit Sub
 
         flds = table.Fields
 
