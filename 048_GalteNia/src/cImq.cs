@@ -160,16 +160,16 @@ public class cImq
     /// <returns></returns>
     public string ToJson()
     {
-        // These property names become the JSON keys, so Db goes out as ServerUrl and UserLogin as
-        // SenderLoginName. SourceType is written as its number by default. Unlike ToMsgInfo, Sid
-        // is always SourceId, even for flow messages.
+        // These property names become the JSON keys, the fields of CESType_Im that the mobile open
+        // interface reads. SourceType is written as its number by default. Unlike ToMsgInfo,
+        // SourceId is always SourceId, even for flow messages.
         var oMsgInfo = new
         {
-            Sid = SourceId,
-            ServerUrl = Db,
-            SenderLoginName = UserLogin,
+            SourceId = SourceId,
+            Db = Db,
+            UserLogin = UserLogin,
             SourceType = SourceType,
-            Msg = ImBody,
+            ImBody = ImBody,
             TargetEnable = TargetEnable
         };
         return JsonConvert.SerializeObject(oMsgInfo);

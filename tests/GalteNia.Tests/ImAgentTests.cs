@@ -113,7 +113,7 @@ namespace GalteNia_Tests
         public void ReminderForAnAppGoesToTheMobileOpenInterface()
         {
             GalteNiaService.Exec(m_svc.Im(), "insert into tbl_imq (UserId, AppId, ImBody, SourceType, SourceId, FTarget) values (9, 5, 'due today', 0, 'R1', 1)");
-            GalteNiaService.WaitFor(() => m_svc.Received("/allow/api/mbopeninterface/SendReminder", "due today"), "reminder sent");
+            GalteNiaService.WaitFor(() => m_svc.Received("/allow/api/mbopeninterface/SendReminder", "\"ImBody\":\"due today\""), "reminder sent");
         }
     }
 }
