@@ -226,5 +226,20 @@ namespace EsWeb.Tests
                 a = c.GetStringAsync("m/loginfromapp?db=" + Site.AppDb + "&uId=" + u.Login + "&pwd=Pw-12345").Result;
             Assert.Equal((int)CLDBCommon.CESEnum_LoginErrResult.kLoginError, (int)JObject.Parse(a.Substring(1, a.Length - 2))["loginerrresult"]);
         }
+
+        /// <summary>The mobile login's SMS code (MbLogin/GetIESWebVerifyCode) goes to a phone at most once a minute, whatever the session that asks.</summary>
+        [Fact]
+        public void AVerifyCodeGoesToAPhoneOnceAMinute()
+        {
+            ESUser u = m_site.NewUser("Pw-12345");
+            string phone = "139" + DateTime.Now.ToString("HHmmssff");
+            Site.Exec(m_site.Dba(), "update ES_User set MobilePhone = '" + phone + "' where UserId = " + u.Id);
+            string url = "api/MbLogin/GetIESWebVerifyCode?db=" + Site.AppDb + "&mobilePhone=" + phone;
+            JObject first, second;
+            using (var c = m_site.Client()) first = JObject.Parse(c.GetStringAsync(url).Result);
+            using (var c = m_site.Client()) second = JObject.Parse(c.GetStringAsync(url).Result);
+            Assert.True((int)first["ret"] == 0, first.ToString());
+            Assert.EndsWith("60s", (string)second["msg"]);
+        }
     }
 }

@@ -16,7 +16,7 @@ namespace EsWeb.Controllers
         [AllowAnonymous]
         public ApiResult GetIESWebVerifyCode( string mobilePhone, string db)
         {
-            DateTime lastTime = this.Session.Get<DateTime>("lastsendverifycode");
+            DateTime lastTime = WebCache.Get<DateTime>("lastsendverifycode" + mobilePhone);
             if(lastTime.AddSeconds(60)>DateTime.Now)
             {
                 return Api(-1, "少于间隔 60s");
@@ -53,7 +53,7 @@ namespace EsWeb.Controllers
             {
                 CloseConnBeforeLogin(conn);
             }
-             Session.Set("lastsendverifycode", DateTime.Now);
+             WebCache.Set("lastsendverifycode" + mobilePhone, DateTime.Now, 1);
             return Api(userlogin);
         }
 
