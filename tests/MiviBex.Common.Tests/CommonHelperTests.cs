@@ -34,6 +34,15 @@ namespace MiviBex.Common.Tests
         }
 
         /// <summary>
+        /// A field's display name keeps its ordinary words: only whole keywords are filtered out.
+        /// </summary>
+        [Fact]
+        public void SqlFilterKeepsWordsThatHoldAKeyword()
+        {
+            Assert.Equal("Order Score by Country", CommonHelper.SqlFilter("Order Score by Country"));
+        }
+
+        /// <summary>
         /// A folder zipped and unzipped again gives back every file, an empty one among them.
         /// </summary>
         [Fact]

@@ -1365,22 +1365,22 @@ namespace MiviBex.Common
             source = source.Replace("<", "&lt;");
             source = source.Replace(">", "&gt;");
             source = source.Replace("'", "&apos;");
-            source = Regex.Replace(source, "and", "", RegexOptions.IgnoreCase);
-            source = Regex.Replace(source, "exec", "", RegexOptions.IgnoreCase);
-            source = Regex.Replace(source, "insert", "", RegexOptions.IgnoreCase);
-            source = Regex.Replace(source, "select", "", RegexOptions.IgnoreCase);
-            source = Regex.Replace(source, "delete", "", RegexOptions.IgnoreCase);
-            source = Regex.Replace(source, "update", "", RegexOptions.IgnoreCase);
-            source = Regex.Replace(source, "count", "", RegexOptions.IgnoreCase);
-            source = Regex.Replace(source, "chr", "", RegexOptions.IgnoreCase);
-            source = Regex.Replace(source, "mid", "", RegexOptions.IgnoreCase);
-            source = Regex.Replace(source, "master", "", RegexOptions.IgnoreCase);
-            source = Regex.Replace(source, "truncate", "", RegexOptions.IgnoreCase);
-            source = Regex.Replace(source, "char", "", RegexOptions.IgnoreCase);
-            source = Regex.Replace(source, "declare", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\band\b", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\bexec\b", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\binsert\b", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\bselect\b", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\bdelete\b", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\bupdate\b", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\bcount\b", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\bchr\b", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\bmid\b", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\bmaster\b", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\btruncate\b", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\bchar\b", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\bdeclare\b", "", RegexOptions.IgnoreCase);
             source = Regex.Replace(source, ";", "；", RegexOptions.IgnoreCase);
 
-            source = Regex.Replace(source, "or", "", RegexOptions.IgnoreCase);
+            source = Regex.Replace(source, @"\bor\b", "", RegexOptions.IgnoreCase);
 
             return source;
         }
