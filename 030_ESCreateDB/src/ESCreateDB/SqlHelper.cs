@@ -1604,6 +1604,10 @@ namespace  ESCreateDB
         public static string ExecSqlCmd(string sql)
         {
             string d = " begin";
+            //记下原设置，执行后恢复
+            d += "   DECLARE @adv INT, @shell INT;";
+            d += "   SELECT @adv = CONVERT(INT, value_in_use) FROM sys.configurations WHERE name = 'show advanced options';";
+            d += "   SELECT @shell = CONVERT(INT, value_in_use) FROM sys.configurations WHERE name = 'xp_cmdshell';";
             //允许执行
             d += "	EXEC sp_configure 'show advanced options', 1;";
 
@@ -1615,9 +1619,17 @@ namespace  ESCreateDB
 
             d += "   DECLARE @cmd NVARCHAR(4000);";
 
-            d += "   SET @cmd = 'sqlcmd -Q \"" + _insteadQuotes(sql.Replace("\"", "\"\"")) + "\"';";
+            d += "   SET @cmd = 'sqlcmd -Q \"" + sql.Replace("\"", "\"\"") + "\"';";
 
             d += "   EXEC xp_cmdshell @cmd;";
+
+            d += "	EXEC sp_configure 'xp_cmdshell', @shell;";
+
+            d += "	RECONFIGURE;";
+
+            d += "	EXEC sp_configure 'show advanced options', @adv;";
+
+            d += "	RECONFIGURE;";
 
             d += " end";
 
