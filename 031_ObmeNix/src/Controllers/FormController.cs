@@ -1309,7 +1309,7 @@ namespace ObmeNix.Controllers
             return Json(new { success = retVal, fileDesc = fileName, retDesc = retDesc, rndName = rndFileName });
 
         }
-        private static bool _IsUnderFolder(string path, string folder)
+        internal static bool _IsUnderFolder(string path, string folder)
         {
             string root = Path.GetFullPath(folder).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) + Path.DirectorySeparatorChar;
             return Path.GetFullPath(path).StartsWith(root, StringComparison.OrdinalIgnoreCase);

@@ -168,8 +168,7 @@ namespace ObmeNix.ViewModel
 
 					string path3 = HttpContext.Current.Server.MapPath(v.path) + @"/";
 					//已有的文件只从临时上传目录（GetMultiFiles解压到的目录）取
-					string tempPath = Path.GetFullPath(HttpContext.Current.Server.MapPath(CSTUploadFilePath.VTempPath)).TrimEnd('/', '\\') + Path.DirectorySeparatorChar;
-					if(!Path.GetFullPath(path3).StartsWith(tempPath, StringComparison.OrdinalIgnoreCase)) {
+					if(!Controllers.FormController._IsUnderFolder(path3, HttpContext.Current.Server.MapPath(CSTUploadFilePath.VTempPath))) {
 						path3 = path1;
 					}
 
