@@ -67,6 +67,17 @@ public class ESSysSettingRepo: BOSet
         AddFldInMain( "Spec",						ESDataTypes.ES_Varchar,	   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 2000, false );
         AddFldInMain( "SysPwd",						ESDataTypes.ES_Varchar,	   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 500, false );
         AddFldInMain( "TimeOut",					ESDataTypes.ES_Int,		   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 0, false );
+        AddFldInMain( "SmtpServer",				ESDataTypes.ES_Varchar,	   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 50, false );
+        AddFldInMain( "SmtpPort",					ESDataTypes.ES_Int,		   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 0, false );
+        AddFldInMain( "SmtpAuth",					ESDataTypes.ES_Int,		   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 0, false );
+        AddFldInMain( "SmtpUseSSL",				ESDataTypes.ES_Int,		   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 0, false );
+        AddFldInMain( "SmtpMaxNum",				ESDataTypes.ES_Int,		   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 0, false );
+        AddFldInMain( "EmailSender",				ESDataTypes.ES_Varchar,	   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 50, false );
+        AddFldInMain( "EmailAddress",				ESDataTypes.ES_Varchar,	   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 50, false );
+        AddFldInMain( "EmailPassword",				ESDataTypes.ES_Varchar,	   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 200, false );
+        AddFldInMain( "NickName",					ESDataTypes.ES_Varchar,	   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 50, false );
+        AddFldInMain( "ImListenPort",				ESDataTypes.ES_Int,		   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 0, false );
+        AddFldInMain( "ImConnIpPort",				ESDataTypes.ES_Varchar,	   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 500, false );
         AddFldInMain( "LoginImage",					ESDataTypes.ES_Image,	   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 0, false, CESEnum_SysId.none, false, "", "", 0, false , true, "", false);
         AddFldInMain( "LoginNewsUrl",				ESDataTypes.ES_Varchar,	   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 200, false );
         AddFldInMain( "LoginTitle",				    ESDataTypes.ES_Varchar,	   GetDisplayName( Enum_DispName.ES_HomeInfo_Id ), 		"", 200, false );
@@ -146,15 +157,15 @@ public class ESSysSettingRepo: BOSet
         ESSmtpSetting esHome = new ESSmtpSetting();
 
 		esHome.UseSmtp = MainTable.GetFldValue<int>("UseSmtp", row, false)==0?false:true;
-		esHome.SmtpServer = MainTable.GetFldValue<string>("Spec", row, false);
-		esHome.SmtpPort = MainTable.GetFldValue<int>("SysPwd", row, false);
-		esHome.SmtpAuth = MainTable.GetFldValue<int>("TimeOut", row, false);
-		esHome.UseSSL = MainTable.GetFldValue<int>("UseSmtp", row, false)==0?false:true;
-		esHome.EmailAccount = MainTable.GetFldValue<string>("Spec", row, false);
-		esHome.EmailAddress = MainTable.GetFldValue<string>("Spec", row, false);
-		esHome.EmailPassword = MainTable.GetFldValue<string>("Spec", row, false);
-		esHome.SmtpMaxNum = MainTable.GetFldValue<int>("TimeOut", row, false);
-		esHome.NickName = MainTable.GetFldValue<string>("Spec", row, false);
+		esHome.SmtpServer = MainTable.GetFldValue<string>("SmtpServer", row, false);
+		esHome.SmtpPort = MainTable.GetFldValue<int>("SmtpPort", row, false);
+		esHome.SmtpAuth = MainTable.GetFldValue<int>("SmtpAuth", row, false);
+		esHome.UseSSL = MainTable.GetFldValue<int>("SmtpUseSSL", row, false)==0?false:true;
+		esHome.EmailAccount = MainTable.GetFldValue<string>("EmailSender", row, false);
+		esHome.EmailAddress = MainTable.GetFldValue<string>("EmailAddress", row, false);
+		esHome.EmailPassword = MainTable.GetFldValue<string>("EmailPassword", row, false);
+		esHome.SmtpMaxNum = MainTable.GetFldValue<int>("SmtpMaxNum", row, false);
+		esHome.NickName = MainTable.GetFldValue<string>("NickName", row, false);
         return esHome;
     }
 
@@ -168,8 +179,8 @@ public class ESSysSettingRepo: BOSet
     {
         ESImSetting esHome = new ESImSetting();
 		esHome.UseIm = MainTable.GetFldValue<int>("UseIM", row, false) == 0 ? false : true;
-		esHome.ImListenPort = MainTable.GetFldValue<int>("UseSmtp", row, false);
-		esHome.ImConnIpPort = MainTable.GetFldValue<string>("Spec", row, false);
+		esHome.ImListenPort = MainTable.GetFldValue<int>("ImListenPort", row, false);
+		esHome.ImConnIpPort = MainTable.GetFldValue<string>("ImConnIpPort", row, false);
 		esHome.EnableETalk = MainTable.GetFldValue<int>("IsConnectOtherSql", row, false) == 0 ? false : true;
 		esHome.ImFileSend = MainTable.GetFldValue<int>("IsConnectOtherNewsLink", row, false) == 0 ? false : true;
 
@@ -186,8 +197,8 @@ public class ESSysSettingRepo: BOSet
     {
 		MainTable.SetFldValue("Id", 1 , 1, 0, null, Enum_FldValueState.normal);
 		MainTable.SetFldValue("UseIM", esHome.UseIm ? 1 : 0, 0, false, null, Enum_FldValueState.normal);
-		MainTable.SetFldValue("UseSmtp", esHome.ImListenPort, 0, false, null, Enum_FldValueState.normal);
-		MainTable.SetFldValue("Spec", esHome.ImConnIpPort, 0, false, null, Enum_FldValueState.normal);
+		MainTable.SetFldValue("ImListenPort", esHome.ImListenPort, 0, false, null, Enum_FldValueState.normal);
+		MainTable.SetFldValue("ImConnIpPort", esHome.ImConnIpPort, 0, false, null, Enum_FldValueState.normal);
 		MainTable.SetFldValue("IsConnectOtherSql", esHome.EnableETalk ? 1 : 0, 0, false, null, Enum_FldValueState.normal);
 		MainTable.SetFldValue("IsConnectOtherNewsLink", esHome.ImFileSend ? 1 : 0, 0, false, null, Enum_FldValueState.normal);
     }
@@ -230,15 +241,15 @@ public class ESSysSettingRepo: BOSet
     {
 		MainTable.SetFldValue("Id", 1 , 1, 0, null, Enum_FldValueState.normal);
 		MainTable.SetFldValue("UseSmtp", smtpSetting.UseSmtp ? 1 : 0, 0, false, null, Enum_FldValueState.normal);
-		MainTable.SetFldValue("Spec", smtpSetting.SmtpServer , 0, false, null, Enum_FldValueState.normal);
-		MainTable.SetFldValue("SysPwd", smtpSetting.SmtpPort , 0, false, null, Enum_FldValueState.normal);
-		MainTable.SetFldValue("TimeOut", smtpSetting.SmtpAuth , 0, false, null, Enum_FldValueState.normal);
-		MainTable.SetFldValue("UseSmtp", smtpSetting.UseSSL ? 1 : 0, 0, false, null, Enum_FldValueState.normal);
-		MainTable.SetFldValue("Spec", smtpSetting.EmailAccount , 0, false, null, Enum_FldValueState.normal);
-		MainTable.SetFldValue("Spec", smtpSetting.EmailAddress , 0, false, null, Enum_FldValueState.normal);
-		MainTable.SetFldValue("Spec", smtpSetting.EmailPassword , 0, false, null, Enum_FldValueState.normal);
-		MainTable.SetFldValue("TimeOut", smtpSetting.SmtpMaxNum , 0, false, null, Enum_FldValueState.normal);
-		MainTable.SetFldValue("Spec", smtpSetting.NickName , 0, false, null, Enum_FldValueState.normal);
+		MainTable.SetFldValue("SmtpServer", smtpSetting.SmtpServer , 0, false, null, Enum_FldValueState.normal);
+		MainTable.SetFldValue("SmtpPort", smtpSetting.SmtpPort , 0, false, null, Enum_FldValueState.normal);
+		MainTable.SetFldValue("SmtpAuth", smtpSetting.SmtpAuth , 0, false, null, Enum_FldValueState.normal);
+		MainTable.SetFldValue("SmtpUseSSL", smtpSetting.UseSSL ? 1 : 0, 0, false, null, Enum_FldValueState.normal);
+		MainTable.SetFldValue("EmailSender", smtpSetting.EmailAccount , 0, false, null, Enum_FldValueState.normal);
+		MainTable.SetFldValue("EmailAddress", smtpSetting.EmailAddress , 0, false, null, Enum_FldValueState.normal);
+		MainTable.SetFldValue("EmailPassword", smtpSetting.EmailPassword , 0, false, null, Enum_FldValueState.normal);
+		MainTable.SetFldValue("SmtpMaxNum", smtpSetting.SmtpMaxNum , 0, false, null, Enum_FldValueState.normal);
+		MainTable.SetFldValue("NickName", smtpSetting.NickName , 0, false, null, Enum_FldValueState.normal);
 	}
 
     /// <summary>
