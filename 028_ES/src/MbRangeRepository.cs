@@ -125,7 +125,7 @@ public class MbRangeRepository : BOSet
     }
     private void _SetBo(MbRange bo)
     {
-        MainTable.SetFldValue("RangeId", bo.RangeId, bo.RangeId);
+        MainTable.SetFldValue("RangeId", bo.RangeId, (object)bo.RangeId);
         MainTable.SetFldValue("PageId", bo.PageId);
         MainTable.SetFldValue("RangeShowTitle", bo.RangeShowTitle);
         MainTable.SetFldValue("RangeTitle", bo.RangeTitle);
