@@ -1,6 +1,8 @@
 using CLDBCommon;
 using ES_Tests;
 using Lorsario.Zenvaro.Core;
+using ES_Pub_Functions;
+using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Xunit;
 
@@ -56,6 +58,36 @@ namespace EsWeb.Tests
             web.Conn.m_stateForEsCore3.loginInfo.isDesigner = true;
             LoggedIn.Ok(web.Get("api/MbFunc/GetAllKpi?rtId=" + mine.RtId));
             Assert.Equal(403, web.Send("GET", "api/MbFunc/GetAllKpi?rtId=" + other.RtId).Status);
+        }
+
+        /// <summary>
+        /// Saving a mobile form's layout of two pages (SaveFormLayout) keeps each part on its page, also when the id the
+        /// first page gets in the database is the client's id of the second page.
+        /// </summary>
+        [Fact]
+        public void EachPartStaysOnItsPageWhenAPagesNewIdIsAnotherPagesClientId()
+        {
+            ESUser admin = m_site.NewUserInRole("Pw-12345", "Administrators");
+            ESRtTable table = null;
+            cTmp t = m_site.NewTemplate(m_site.As(admin), ref table);
+            var func = new MbFuncInfo { FuncNo = t.No, FuncName = t.Name, LinkType = 1, LinkId = t.RtId, Enable = true };
+            var funcs = new MbFuncInfoRepository(m_site.As(admin));
+            Assert.True(funcs.Save(ref func), funcs.ErrDescription);
+            // The id the first page will get: the one after the last one given.
+            int next = DBHelper.GetSysId(m_site.Dba(), CESEnum_SysId.SysIdMbPageId) + 1;
+            var layout = new
+            {
+                actionBars = new object[0], triggers = new object[0],
+                layouts = new[] { new {
+                    wftid = "_fill", ShowType = 0,
+                    pages = new[] { new { id = 1, title = "First" }, new { id = next, title = "Second" } },
+                    parts = new[] { new { pageId = 1, order = 1, name = "A", items = new object[0] }, new { pageId = next, order = 1, name = "B", items = new object[0] } } } }
+            };
+            var web = new LoggedIn(m_site, admin);
+            LoggedIn.Ok(web.Post("api/MbFunc/SaveFormLayout", new { PostStr = JsonConvert.SerializeObject(layout), rtId = t.RtId }));
+
+            Assert.Equal("A " + next + ",B " + (next + 1), m_site.Scalar("select string_agg(r.RangeTitle || ' ' || r.PageId, ',' order by r.RangeTitle) from ES_MbRange r"
+                + " join ES_MbScenario s on s.ScenarioId = r.ScenarioId where s.FuncId = " + func.FuncId));
         }
 
         /// <summary>

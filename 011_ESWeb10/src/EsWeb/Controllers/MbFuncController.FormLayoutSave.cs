@@ -371,6 +371,7 @@ namespace EsWeb.Controllers
                 if (layout.ShowType != 2)
                 {
              
+                    var partsOfPages = layout.pages.ToDictionary(pg => pg, pg => layout.parts.Where(p => p.pageId == pg.id).OrderBy(e => e.order).ToList());
                     foreach (var page in layout.pages)
                     {
                         MbPage mbPage = new MbPage()
@@ -382,10 +383,10 @@ namespace EsWeb.Controllers
                         {
                             EchoError(pageRepository);
                         }
-                        // Moving each part to the end after renumbering it stops a later page
-                        // whose client id equals this new PageId from picking it up again, and
-                        // leaves parts grouped page by page in order.
-                        List<Layout.Part> tt1 = layout.parts.Where(p => p.pageId == page.id).OrderBy(e => e.order).ToList();
+                        // Taken before the loop, so a later page whose client id equals this new
+                        // PageId does not pick them up again; moving each part to the end leaves
+                        // parts grouped page by page in order.
+                        List<Layout.Part> tt1 = partsOfPages[page];
                         foreach (var part in tt1)
                         {
                             part.pageId = mbPage.PageId;
