@@ -803,7 +803,7 @@ namespace EsWeb.Controllers
 
 
             //删除相关附件
-            var delAttIds = dbMgr.AttchFields.Where(dtr => fldIds.Contains(dtr.BindRtfId + "")).Select(att => att.Id).ToList<int>();
+            var delAttIds = dbMgr.AttchFields.Where(dtr => ids.Contains(dtr.BindRtfId + "")).Select(att => att.Id).ToList<int>();
             if (delAttIds.Count > 0)
             {
                 var attRep = new ESAttchFieldRepo();
