@@ -23,6 +23,10 @@ Partial Public Class Appfunc_currentMsg
     Private m_oXML As New System.Xml.XmlDocument()
     '生成消息Key的随机数
     Private m_oRandm As New Random()
+    ''' <summary>
+    ''' The receiver threads add to a session's DicMsg, and GetImMsg takes and clears it, under this lock.
+    ''' </summary>
+    Friend Shared ReadOnly m_oDicMsgLock As New Object()
 
 
     Protected Sub Page_Load1(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -182,15 +186,17 @@ Partial Public Class Appfunc_currentMsg
                 '取一个随机数，用来做Key
             End If
 
-            Dim dicMsg As Dictionary(Of String, String) = CType(Session("DicMsg"), Dictionary(Of String, String))
-            If dicMsg Is Nothing Then
-                dicMsg = New Dictionary(Of String, String)
-            End If
-            ' The stored value has the form "(time)sender:|||body".
-            Dim sClientMsg As String = "(" & System.DateTime.Now.ToLongTimeString & ")" & msgInfo.MsgInfo.FromDisp & ":"
-            '加入消息并保存
-            dicMsg.Add(sWflowUrl, sClientMsg & "|||" & msgInfo.MsgInfo.Body)
-            Session("DicMsg") = dicMsg
+            SyncLock m_oDicMsgLock
+                Dim dicMsg As Dictionary(Of String, String) = CType(Session("DicMsg"), Dictionary(Of String, String))
+                If dicMsg Is Nothing Then
+                    dicMsg = New Dictionary(Of String, String)
+                End If
+                ' The stored value has the form "(time)sender:|||body".
+                Dim sClientMsg As String = "(" & System.DateTime.Now.ToLongTimeString & ")" & msgInfo.MsgInfo.FromDisp & ":"
+                '加入消息并保存
+                dicMsg.Add(sWflowUrl, sClientMsg & "|||" & msgInfo.MsgInfo.Body)
+                Session("DicMsg") = dicMsg
+            End SyncLock
         Catch ex As Exception
 
         End Try

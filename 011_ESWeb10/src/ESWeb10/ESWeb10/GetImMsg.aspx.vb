@@ -41,8 +41,10 @@ Public Class GetImMsg
             End While
             If Dictmsg IsNot Nothing Then
                 Dim jss As New System.Web.Script.Serialization.JavaScriptSerializer()
-                h.Add("data", jss.Serialize(Dictmsg))
-                Session("DicMsg") = Nothing
+                SyncLock Appfunc_currentMsg.m_oDicMsgLock
+                    h.Add("data", jss.Serialize(Dictmsg))
+                    Session("DicMsg") = Nothing
+                End SyncLock
             End If
         Catch ex As Exception
             h.Add("isOk", False)
