@@ -93,17 +93,29 @@ Namespace ESWeb10.ESWeb10
                     End If
                     xl_getV(value, bindFld.BaseType, False, True, CESEnum_TimeFmt.tfDefault)
                     tabName = bindTab.LocalName
-                    ' The first field seen for a table resets it. Every row with this kk is
-                    ' deleted and one row with mark 1 is inserted at the scan position. Later
-                    ' fields of the same table only update that row.
+                    ' kk and, in a list, the place of the row at the scan (a cross table's cell) key
+                    ' the reset and the update, so the list's other rows stay.
+                    keyParams.Clear()
+                    keyParams.SetText(0, "kk", thisBook.kk, False, False, Nothing)
+                    If bindTab.Style = CESEnum_TabStyle.tsRowList Then
+                        keyParams.SetInt(1, "rn", r - bindTab.rng.r1 + 1, False, Nothing)
+                    ElseIf bindTab.Style = CESEnum_TabStyle.tsColList Then
+                        keyParams.SetInt(1, "rn", c - bindTab.rng.c1 + 1, False, Nothing)
+                    ElseIf bindTab.Style <> CESEnum_TabStyle.tsFree Then
+                        keyParams.SetInt(1, "rn", r - bindTab.rng.r1 + 1, False, Nothing)
+                        keyParams.SetInt(2, "cn", c - bindTab.rng.c1 + 1, False, Nothing)
+                    End If
+                    ' The first field seen for a table resets it: its row at the scan position is
+                    ' deleted and inserted anew with mark 1. Later fields of the same table only
+                    ' update that row.
                     If tabFlds.ContainsKey(tabName) Then
                         tabFlds(tabName) = tabFlds(tabName) & "," & bindFld.LocalName
                     Else
                         tabFlds.Add(tabName, bindFld.LocalName)
                         If bindTab.Style <> CESEnum_TabStyle.tsFree Then
-                            ' The delete is keyed only by kk, so a row or column list keeps just
-                            ' the row for the scanned position.
                             m_oDba.DeleteTable(tabName, keyParams, Nothing, Nothing, Nothing)
+                            rowParams.Clear()
+                            cellParams.Clear()
                             rowParams.SetText(0, "kk", thisBook.kk, False, False, Nothing)
                             rowParams.SetInt(1, "mark", 1, False, Nothing)
                             cellParams.SetText(0, "kk", thisBook.kk, False, False, Nothing)
@@ -134,8 +146,8 @@ Namespace ESWeb10.ESWeb10
                         Case ESDataTypes.esText
                             updParams.SetText(0, bindFld.LocalName, CStr(value), False, False, Nothing)
                     End Select
-                    ' The update is keyed by kk alone. For a free-style table no row is inserted
-                    ' first, so it only changes rows that already exist.
+                    ' For a free-style table no row is inserted first, so the update only changes
+                    ' rows that already exist.
                     m_oDba.UpdateTable(tabName, updParams, keyParams, Nothing, Nothing, Nothing)
                 End If
             Next
@@ -216,12 +228,26 @@ Namespace ESWeb10.ESWeb10
                     End If
                     xl_getV(value, bindFld.BaseType, False, True, CESEnum_TimeFmt.tfDefault)
                     tabName = bindTab.LocalName
+                    ' kk and, in a list, the place of the row at the scan (a cross table's cell) key
+                    ' the reset and the update, so the list's other rows stay.
+                    keyParams.Clear()
+                    keyParams.SetText(0, "kk", thisBook.kk, False, False, Nothing)
+                    If bindTab.Style = CESEnum_TabStyle.tsRowList Then
+                        keyParams.SetInt(1, "rn", r - bindTab.rng.r1 + 1, False, Nothing)
+                    ElseIf bindTab.Style = CESEnum_TabStyle.tsColList Then
+                        keyParams.SetInt(1, "rn", c - bindTab.rng.c1 + 1, False, Nothing)
+                    ElseIf bindTab.Style <> CESEnum_TabStyle.tsFree Then
+                        keyParams.SetInt(1, "rn", r - bindTab.rng.r1 + 1, False, Nothing)
+                        keyParams.SetInt(2, "cn", c - bindTab.rng.c1 + 1, False, Nothing)
+                    End If
                     If tabFlds.ContainsKey(tabName) Then
                         tabFlds(tabName) = tabFlds(tabName) & "," & bindFld.LocalName
                     Else
                         tabFlds.Add(tabName, bindFld.LocalName)
                         If bindTab.Style <> CESEnum_TabStyle.tsFree Then
                             m_oDba.DeleteTable(tabName, keyParams, Nothing, Nothing, Nothing)
+                            rowParams.Clear()
+                            cellParams.Clear()
                             rowParams.SetText(0, "kk", thisBook.kk, False, False, Nothing)
                             rowParams.SetInt(1, "mark", 1, False, Nothing)
                             cellParams.SetText(0, "kk", thisBook.kk, False, False, Nothing)
