@@ -88,10 +88,11 @@ Namespace ESWeb10.ESWeb10
             xlF = xlT.Item(xlField.MakeLocalName(fId))
             m_iR = xlF.rng.r1
             m_iC = xlF.rng.c1
-            ' In a vertical table, record pos lies pos rows below the field's first cell.
+            ' In a vertical table, record pos lies pos rows below the field's first cell; in a column
+            ' list, pos columns to its right.
             If xlT.Style = CESEnum_TabStyle.Tab_Virtical Then
                 m_iR = m_iR + pos
-            ElseIf xlT.Style = CESEnum_TabStyle.Tab_Virtical Then
+            ElseIf xlT.Style = CESEnum_TabStyle.tsColList Then
                 m_iC = m_iC + pos
             End If
         End Sub
