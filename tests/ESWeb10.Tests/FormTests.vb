@@ -65,6 +65,16 @@ Public Class FormTests
         Assert.Equal("2023-02-14 12:0:0", Global.ESWeb10.ESWeb10.EsPubFunc.F_NumToDate(44971.5, 1))
     End Sub
 
+    ''' <summary>A form's charts (chartCLs.setChartsObj, as Main1 places them) move below a shown sheet header by their own
+    ''' page's sheet settings alone: a page that hands none after a page whose header is shown keeps them where the
+    ''' template puts them.</summary>
+    <Fact>
+    Public Sub AFormsChartsMoveOnlyByItsOwnSheetHeader()
+        Dim styles() As String = m_site.Pages.Run(AddressOf FormPages.PlaceCharts).Split("|"c)
+        Assert.DoesNotContain("top:20pt", styles(0))
+        Assert.Contains("left:10pt;top:20pt;", styles(1))
+    End Sub
+
     ''' <summary>The web core's error (IESWebCore.err) stays with the request that met it: a query look-up that fails on one
     ''' request's thread is not reported to a request on another thread.</summary>
     <Fact>
@@ -80,4 +90,24 @@ Public Class FormTests
         Assert.NotEqual(0, firstError)
         Assert.Equal(0, otherError)
     End Sub
+End Class
+
+''' <summary>What FormTests runs in the site's domain (PageHost.Run), where the pages run.</summary>
+Public Class FormPages
+    ''' <summary>The style of a chart's box on a page whose sheet shows its header, then on a page that hands no sheet
+    ''' settings (in the site's domain, as pages are).</summary>
+    Public Shared Function PlaceCharts() As String
+        Dim charts As New Xml.XmlDocument()
+        charts.LoadXml("<charts><chart sheet='0' left='10' top='20'/></charts>")
+        Dim place = Function(sheetInfo As ArrayList) As String
+                        Web.HttpContext.Current = New Web.HttpContext(New Web.HttpRequest("main.aspx", "http://localhost/Appfunc/main.aspx", ""), New Web.HttpResponse(IO.TextWriter.Null))
+                        Dim page As New Web.UI.Page()
+                        Dim panels() As Web.UI.WebControls.Panel = {New Web.UI.WebControls.Panel With {.ID = "PanelTotal"}, New Web.UI.WebControls.Panel With {.ID = "Panel0"}, New Web.UI.WebControls.Panel With {.ID = "PanelMain0"}}
+                        page.Controls.Add(panels(0)) : panels(0).Controls.Add(panels(1)) : panels(1).Controls.Add(panels(2))
+                        Global.ESWeb10.ESWeb10.chartCLs.setChartsObj(page, charts.DocumentElement, Nothing, Nothing, sheetInfo)
+                        Web.HttpContext.Current = Nothing
+                        Return CType(panels(2).Controls(0), Web.UI.WebControls.Panel).Attributes("style")
+                    End Function
+        Return place(New ArrayList From {New Hashtable From {{"DisplayHeader", True}}}) & "|" & place(Nothing)
+    End Function
 End Class

@@ -114,6 +114,11 @@ Public Class PageHost
         End Try
     End Function
 
+    ''' <summary>Runs f (a shared function of the tests) in the site's domain and returns its answer.</summary>
+    Public Function Run(f As Func(Of String)) As String
+        Return f()
+    End Function
+
     ''' <summary>What the session holds under key (as text).</summary>
     Public Function SessionValue(key As String) As String
         Return If(DirectCast(m_session, IHttpSessionState)(key), "").ToString()

@@ -483,17 +483,11 @@ Namespace ESWeb10.ESWeb10
 
     Public Class chartCLs
         ''' <summary>
-        ''' Shared, so the last sheetInfo passed stays for later calls, including calls that pass
-        ''' none.
+        ''' sheetInfo is this call's own, handed on to each chart; a call that passes none shifts no
+        ''' chart.
         ''' </summary>
-        Private Shared m_oSheetInfo As ArrayList
-
         Public Shared Sub setChartsObj(ByRef page As Web.UI.Page, ByRef ChartsNode As XmlElement, bkNode As XmlElement, Optional ByRef handle As System.EventHandler = Nothing, Optional sheetInfo As ArrayList = Nothing)
             '20170105解决图形盖住表单传值
-            If sheetInfo IsNot Nothing Then
-                m_oSheetInfo = sheetInfo
-            End If
-
             ' no counts charts across all sheets in one call, starting at 1. It keeps box, label
             ' and image ids distinct when one sheet has several charts.
             Dim no As Integer = 0 '应对多个图 在一个表上的情况
@@ -503,11 +497,11 @@ Namespace ESWeb10.ESWeb10
             Dim oChart As XmlElement
             For Each oChart In ChartsNode
                 no += 1
-                Call chartCLs.setChartObj(page, oChart, bkNode, handle, no)
+                Call chartCLs.setChartObj(page, oChart, bkNode, handle, no, sheetInfo)
             Next
         End Sub
 
-        Private Shared Sub setChartObj(ByRef page As Web.UI.Page, ByRef ChartNode As XmlElement, bkNode As XmlElement, ByRef handle As System.EventHandler, no As Integer)
+        Private Shared Sub setChartObj(ByRef page As Web.UI.Page, ByRef ChartNode As XmlElement, bkNode As XmlElement, ByRef handle As System.EventHandler, no As Integer, sheetInfo As ArrayList)
             Dim i As Integer = CInt(ChartNode.Attributes("sheet").Value)
             If ChartNode Is Nothing Then Exit Sub
             ChartNode.SetAttribute("no", no) '记录图在表上原位置
@@ -541,7 +535,7 @@ Namespace ESWeb10.ESWeb10
                 top = CSng(ChartNode.GetAttribute("top"))
                 ' With a header shown, the chart is shifted by 22 px down and 38 px right,
                 ' converted to points, so it does not cover the header area.
-                If m_oSheetInfo(i).Item("DisplayHeader") Then
+                If sheetInfo IsNot Nothing AndAlso sheetInfo(i).Item("DisplayHeader") Then
                     top += PubWeb.Px2Pt(22)
                     left += PubWeb.Px2Pt(38)
                 End If
