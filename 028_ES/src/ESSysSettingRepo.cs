@@ -241,7 +241,7 @@ public class ESSysSettingRepo : BOSet
     }
     private void FillImSetting(ESImSetting oSetting)
     {
-        this.MainTable.SetFldValue("Id", 1, 1);
+        this.MainTable.SetFldValue("Id", 1, (object)1);
         this.MainTable.SetFldValue("UseIm", oSetting.UseIm ? 1 : 0);
         this.MainTable.SetFldValue("ImListenPort", oSetting.ImListenPort);
         this.MainTable.SetFldValue("ImConnIpPort", oSetting.ImConnIpPort);
@@ -251,7 +251,7 @@ public class ESSysSettingRepo : BOSet
     }
     private void FillShareDocSetting(ESShareDocSetting oSetting)
     {
-        this.MainTable.SetFldValue("Id", 1, 1);
+        this.MainTable.SetFldValue("Id", 1, (object)1);
         this.MainTable.SetFldValue("UseShareDoc", oSetting.UseShareDoc ? 1 : 0);
         this.MainTable.SetFldValue("ShareDocSvrListenPort", oSetting.ShareDocSvrListenPort);
         this.MainTable.SetFldValue("ShareDocSvrIpPort", oSetting.ShareDocSvrIpPort);
@@ -306,7 +306,7 @@ public class ESSysSettingRepo : BOSet
     }
     private void FillSmtpSetting(ESSmtpSetting setting)
     {
-        this.MainTable.SetFldValue("Id", 1, 1);
+        this.MainTable.SetFldValue("Id", 1, (object)1);
         this.MainTable.SetFldValue("UseSmtp", setting.UseSmtp ? 1 : 0);
         this.MainTable.SetFldValue("SmtpServer", setting.SmtpServer);
         this.MainTable.SetFldValue("SmtpPort", setting.SmtpPort);
@@ -617,7 +617,7 @@ public class ESSysSettingRepo : BOSet
             this.BeginTrans(ref bTrans);
 
             this.ClearValuesAndFilter();
-            this.MainTable.SetFldValue("Id", 1, 1);
+            this.MainTable.SetFldValue("Id", 1, (object)1);
             this.MainTable.SetFldValue("SysPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(newPwd), ""));
             bool b = this.MainTable.Update2DB(-1, "Id", "SysPwd");
             if (!b)
@@ -663,7 +663,7 @@ public class ESSysSettingRepo : BOSet
             this.BeginTrans(ref bTrans);
 
             this.ClearValuesAndFilter();
-            this.MainTable.SetFldValue("Id", 1, 1);
+            this.MainTable.SetFldValue("Id", 1, (object)1);
             this.MainTable.SetFldValue("SysPwd", DBHelper.EncryptSM4(DBHelper.SM3_Str(newPwd), ""));
             bool b = this.MainTable.Update2DB(-1, "Id", "SysPwd");
             if (!b)
@@ -859,7 +859,7 @@ public class ESSysSettingRepo : BOSet
             this.BeginTrans(ref bTrans);
 
             this.ClearValuesAndFilter();
-            this.MainTable.SetFldValue("Id", 1, 1);           
+            this.MainTable.SetFldValue("Id", 1, (object)1);           
             this.MainTable.SetFldValue("TimeOutExceptionUsers", xml);
             bool b = this.MainTable.Update2DB(-1, "Id", @"TimeOutExceptionUsers");
             if (!b)
@@ -887,7 +887,7 @@ public class ESSysSettingRepo : BOSet
             this.BeginTrans(ref bTrans);
 
             this.ClearValuesAndFilter();
-            this.MainTable.SetFldValue("Id", 1, 1);
+            this.MainTable.SetFldValue("Id", 1, (object)1);
             this.MainTable.SetFldValue("ResetPwd", resetValue ? 1 : 0);
             bool b = this.MainTable.Update2DB(-1, "Id", @"ResetPwd");
             if (!b)
@@ -916,7 +916,7 @@ public class ESSysSettingRepo : BOSet
             this.BeginTrans(ref bTrans);
 
             this.ClearValuesAndFilter();
-            this.MainTable.SetFldValue("Id", 1, 1);
+            this.MainTable.SetFldValue("Id", 1, (object)1);
             this.MainTable.SetFldValue("DBManageTool", path);
             bool b = this.MainTable.Update2DB(-1, "Id", @"DBManageTool");
             if (!b)
@@ -1009,7 +1009,7 @@ public class ESSysSettingRepo : BOSet
     }
     private void FillAiSetting(ESAiSetting oSetting)
     {
-        this.MainTable.SetFldValue("Id", 1, 1);
+        this.MainTable.SetFldValue("Id", 1, (object)1);
         this.MainTable.SetFldValue("UseAi", oSetting.UseAi ? 1 : 0);
         this.MainTable.SetFldValue("AiUrl", oSetting.AiUrl);
         this.MainTable.SetFldValue("AimPort", oSetting.AimPort);

@@ -208,5 +208,21 @@ namespace ES_Tests
             Assert.Contains("NoSuchTable", e.Message);
             Assert.True(DBHelper.CheckTableExists(db.Dba(), t));
         }
+
+        /// <summary>The SMTP settings that the web's settings pages save (ESSysSettingRepo.SetSmtp) are read back.</summary>
+        [Fact]
+        public void SmtpSettingsSavedAreReadBack()
+        {
+            EsDatabase.Exec(db.Dba("ESSystem"), "insert into ES_SysInfo (Id) select 1 where not exists (select 1 from ES_SysInfo where Id = 1)");
+            ESSysSettingRepo repo = new ESSysSettingRepo();
+            repo.Connect(db.Sys);
+            ESSmtpSetting smtp = repo.GetSmtp();
+            smtp.SmtpServer = "mail.example";
+            smtp.SmtpPort = 2525;
+            Assert.True(repo.SetSmtp(smtp), repo.ErrDescription);
+
+            smtp = repo.GetSmtp();
+            Assert.Equal("mail.example:2525", smtp.SmtpServer + ":" + smtp.SmtpPort);
+        }
     }
 }
