@@ -23,6 +23,18 @@ Public Class FormTests
         Assert.Contains("showError.aspx?errMessage=Error in cESM.CaseNew: Field 'rtid' not defined in table ''", System.Web.HttpUtility.UrlDecode(page))
     End Sub
 
+    ''' <summary>A new case from a workbook (Appfunc/newCaseByXl.aspx) with no book open before it (no k) answers in JSON
+    ''' with the error where the core's case creation is blocked (README).</summary>
+    <Fact>
+    Public Sub ANewCaseFromAWorkbookWithNoBookOpenAnswersWithTheCoresError()
+        Dim table As ESRtTable = Nothing
+        Dim t As CLDBCommon.cTmp = m_site.NewTemplate("Receipts", table)
+        m_site.AppSql("update ES_TmpAdd set TmpFile = decode('504b0304', 'hex') where RtId = '" & t.RtId & "'")
+        m_site.Pages.LogIn(AppSite.AppDb, 1)
+        Dim answer As String = m_site.Pages.Open("Appfunc/newCaseByXl.aspx", "TmpID=" & t.RtId & "&FileName=Receipts.xlsx", True)
+        Assert.Matches("""isOk"":false.*Error in cESM.CaseNew", answer.Replace("\""", """"))
+    End Sub
+
     ''' <summary>A form's cells show their values in the template's formats (ESFormat over the template's sts): a date in
     ''' Chinese numerals (style d1) without a zero after the tens, and a negative number in the format's negative section.</summary>
     <Fact>

@@ -41,7 +41,7 @@ Public Class newCaseByXl
         End If
 
         ' A book still held in the session under k is checked in before the new one is opened.
-        If Request.QueryString("k").Trim <> "" Then
+        If ("" & Request.QueryString("k")).Trim <> "" Then
             If mhBookDatas IsNot Nothing Then
                 If mhBookDatas.ContainsKey(Request.QueryString("k").Trim) Then
                     Call EsWebCore.checkInAtLeave(Me, Request.QueryString("k").Trim, True, False)
