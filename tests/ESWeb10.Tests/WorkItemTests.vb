@@ -9,7 +9,8 @@ Public Class WorkItemTests
         m_site = site
     End Sub
 
-    ''' <summary>Dealing work items in a batch (todoBatch.aspx, as the to-do list opens it): its OK hands the work items to
+    ''' <summary>Dealing work items in a batch (todoBatch.aspx, as the to-do list opens it on the cases that it checked out):
+    ''' the cases stay checked out while the page is open; its OK hands the work items to
     ''' cESM.DealWis, which stops where the core's case handling is blocked (README): cESM's table of the case's work items is
     ''' hidden (an empty name), and the page shows the core's error.</summary>
     <Fact>
@@ -20,9 +21,11 @@ Public Class WorkItemTests
         m_site.AppSql("insert into ES_RepCase (RcId, RtId, RcDesc, FillDate, fillUser, HidState) values ('RC802', '" & t.RtId & "', 'Order 802', localtimestamp, 1, 0)")
         m_site.AppSql("insert into ES_WorkItem (WiId, State, TId, RcId, CreBy, CreByName, CreDate, WiDesc) values ('WT802', 0, 802, 'RC802', 1, 'Admin', localtimestamp, 'Check order 802')")
         m_site.AppSql("insert into ES_WiTodo (WiId, UserId, HaveRead) values ('WT802', 1, 0)")
+        m_site.AppSql("update ES_RepCase set OpenState = 1, OpenBy = 1, OpenByName = 'Admin', OpenBySesId = '' where RcId = 'RC802'")
         m_site.Pages.LogIn(AppSite.AppDb, 1)
         Dim url As String = "Main/todoBatch.aspx?tid=802&rtid=" & t.RtId & "&swiIds=WT802&srcIds=RC802"
         Dim form As Dictionary(Of String, String) = Site.FormFields(m_site.Pages.Open(url))
+        Assert.Equal("1", m_site.AppValue("select OpenState from ES_RepCase where RcId = 'RC802'"))
         form("btnOk") = "OK"
         form.Remove("btnCancel")
         Dim answer As String = m_site.Pages.Open(url, String.Join("&", form.Select(Function(kv) kv.Key & "=" & Uri.EscapeDataString(kv.Value))))

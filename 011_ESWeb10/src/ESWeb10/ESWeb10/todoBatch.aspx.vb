@@ -394,7 +394,7 @@ Partial Public Class Main_todoBatch
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    Protected Sub Page_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+    Protected Sub Page_Disposed(ByVal sender As Object, ByVal e As System.EventArgs)
         oEm.Connect(thisConn.m_stateForEsCore3)
 
         If oEm.CheckIn(ViewState("srcIds"), ViewState("swiIds")) = False Then
