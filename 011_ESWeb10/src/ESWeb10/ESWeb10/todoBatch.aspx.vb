@@ -459,7 +459,7 @@ Partial Public Class Main_todoBatch
                 Dim lab_I As Label = tbbatch.Rows(i).Cells(1).Controls(1)
                 Dim txtContent_I As HtmlControls.HtmlInputText = tbbatch.Rows(i).Cells(2).Controls(0)
                 '被选中的打回，获取未选中的非空字段的时候，要排除已经被选中的非空属性；  
-                If Not fldNotNull.IndexOf(oId_I.Value) = -1 And (txtContent_I.Value.Trim = "" Or (oCbox_I.Checked = False)) Then
+                If f_itemExists(oId_I.Value, fldNotNull, ",") And (txtContent_I.Value.Trim = "" Or (oCbox_I.Checked = False)) Then
                     AllMsg = AllMsg & "," & lab_I.Text.Replace("：", "")
                 End If
             Next
