@@ -260,8 +260,15 @@ namespace EsWeb.Utility.ESWebCore {
 
                 //##2 删除tablename
                 var tableName = oParent.LocalName;
-                // Only the first field seen for each table clears its rows for this kk and inserts
-                // one fresh row. Later fields only add their column name to the refresh list.
+                // kk and, in a list, the place of the row at the scan (a cross table's cell) key
+                // the reset and the update, so the list's other rows stay.
+                pk = new CLDBCommon.cESParams();
+                pk.SetText(0, "kk", this.thisBook.kk, false, false, null);
+                if (oParent.Style == CESEnum_TabStyle.byRow) pk.SetInt(1, "rn", r - oParent.Rng.r1 + 1, false, null);
+                else if (oParent.Style == CESEnum_TabStyle.byCol) pk.SetInt(1, "rn", c - oParent.Rng.c1 + 1, false, null);
+                else if (oParent.Style != CESEnum_TabStyle.simple) { pk.SetInt(1, "rn", r - oParent.Rng.r1 + 1, false, null); pk.SetInt(2, "cn", c - oParent.Rng.c1 + 1, false, null); }
+                // Only the first field seen for each table deletes its row at the scan and inserts it
+                // fresh. Later fields only add their column name to the refresh list.
                 if (tabs.ContainsKey(tableName)) {
                     tabs[tableName] += "," + oBindFld.LocalName;
                 } else {
@@ -312,8 +319,6 @@ namespace EsWeb.Utility.ESWebCore {
                         break;
                 }
 
-                // The update is keyed only by kk, so it writes every row of that table for this
-                // book.
                 localDba.UpdateTable(tableName, par3, pk, null, null, null);
             }
 
@@ -394,6 +399,13 @@ namespace EsWeb.Utility.ESWebCore {
 
                 //##2 删除fldname
                 var tableName = oBindTable.LocalName;
+                // kk and, in a list, the place of the row at the scan (a cross table's cell) key
+                // the reset and the update, so the list's other rows stay.
+                pk = new CLDBCommon.cESParams();
+                pk.SetText(0, "kk", this.thisBook.kk, false, false, null);
+                if (oBindTable.Style == CESEnum_TabStyle.byRow) pk.SetInt(1, "rn", r - oBindTable.Rng.r1 + 1, false, null);
+                else if (oBindTable.Style == CESEnum_TabStyle.byCol) pk.SetInt(1, "rn", c - oBindTable.Rng.c1 + 1, false, null);
+                else if (oBindTable.Style != CESEnum_TabStyle.simple) { pk.SetInt(1, "rn", r - oBindTable.Rng.r1 + 1, false, null); pk.SetInt(2, "cn", c - oBindTable.Rng.c1 + 1, false, null); }
                 if (tabs.ContainsKey(tableName)) {
                     tabs[tableName] += "," + oBindFld.LocalName;
                 } else {
