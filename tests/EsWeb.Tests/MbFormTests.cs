@@ -110,5 +110,22 @@ namespace EsWeb.Tests
             table.RemoveRow(0);
             Assert.Same(locked, table.GetFldUiProp("Item", 1));
         }
+
+        /// <summary>
+        /// A value the core pushes to the form (IEsWebPushResult) for a field of a table that has no sheet on the form
+        /// is kept, at position 0 in its table.
+        /// </summary>
+        [Fact]
+        public void AValuePushedForAFieldOfATableWithoutASheetIsKept()
+        {
+            var tables = new ESMbTables20();
+            tables.MbTables.Add(new ESMbTable20 { RttId = 7, Fields = new System.Collections.Generic.List<ESMbField20> { new ESMbField20 { RtfId = 5 } } });
+            var push = new ESWeb10.ESWeb10.IEsWebPushResult();
+            push.Init(tables, new EsWeb.Utility.ESWebCore.XlTables());
+            var h = new System.Collections.Generic.Dictionary<string, System.Collections.Generic.Dictionary<string, object>>();
+            push.PushV(ref h, 1, 12, 3, "9", "nine", 5);
+            Assert.Equal(0, h["1-12-3"]["pos"]);
+            Assert.Equal("nine", h["1-12-3"]["txt"]);
+        }
     }
 }

@@ -40,10 +40,10 @@ namespace ESWeb10.ESWeb10
             var page = GetXlTable(rttId, fId);
             int pos = 0;
             // pos is the offset inside the table: for a vertical table, row 12 with Rng.r1 10
-            // gives 2. Other styles stay at 0.
-            if (page.Style == CESEnum_TabStyle.byCol)
+            // gives 2. Other styles, and a table with no sheet, stay at 0.
+            if (page?.Style == CESEnum_TabStyle.byCol)
                 pos = r - page.Rng.r1;
-            else if (page.Style == CESEnum_TabStyle.byRow)
+            else if (page?.Style == CESEnum_TabStyle.byRow)
                 pos = c - page.Rng.c1;
             cellInfo.Add("pos", pos);
 
