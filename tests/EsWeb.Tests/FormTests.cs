@@ -89,6 +89,38 @@ namespace EsWeb.Tests
             Assert.Equal(1, (int)read["recsSetupTotal"]);
         }
 
+        /// <summary>The initial-data check of a sheet read for a table (CheckInitDataNotNull) lists its rows whose required cell is empty.</summary>
+        [Fact]
+        public void TheInitialDataCheckListsTheSheetsRowsWithAnEmptyRequiredCell()
+        {
+            ESUser u = m_site.NewUserInRole("Pw-12345", "Administrators");
+            ESRtTable table = null;
+            cTmp t = m_site.NewTemplate(m_site.As(u), ref table);
+            Site.Exec(m_site.Dba(), "insert into ES_DataDomain (DomainId, DomainName, BaseType, L, D) values (9102, 'Line text', "
+                + (int)CESEnum_BaseType.esBaseTypeString + ", 50, 0)");
+            Site.Exec(m_site.Dba(), "insert into ES_DesignAcl (UserId, ObjId, Dgn) values (" + u.Id + ", " + t.ObjId + ", 1)");
+            var web = new LoggedIn(m_site, u);
+            int rtfId = (int)LoggedIn.Ok(web.Get("api/TmpDesign/GetRTFields?RtId=" + t.RtId + "&RttId=" + table.Id)).Single()["Id"];
+            string flds = Newtonsoft.Json.JsonConvert.SerializeObject(new[] { new { Id = rtfId, DataDmId = 9102, NotNull = true } });
+            LoggedIn.Ok(web.Post("api/TmpDesign/SaveRtTableFlds", new { RtId = t.RtId, RttId = table.Id, rtTableJson = flds }));
+
+            var book = new NPOI.XSSF.UserModel.XSSFWorkbook();
+            ISheet sheet = book.CreateSheet("Sheet1");
+            IRow head = sheet.CreateRow(0);
+            head.CreateCell(0).SetCellValue("Item");
+            head.CreateCell(1).SetCellValue("Note");
+            sheet.CreateRow(1).CreateCell(1).SetCellValue("no item");
+            IRow row = sheet.CreateRow(2);
+            row.CreateCell(0).SetCellValue("Bolts");
+            row.CreateCell(1).SetCellValue("ok");
+            using (var file = System.IO.File.Create(System.IO.Path.Combine(web.Conn.m_stateForEsCore3.loginInfo.workDir, "init.xlsx")))
+                book.Write(file);
+            LoggedIn.Ok(web.Post("api/Form/GetExcelData", new { rtId = t.RtId, key = "init.xlsx", tblId = table.Id, mainId = table.Id, fillerFld = "" }));
+
+            JToken rs = LoggedIn.Ok(web.Get("api/Form/CheckInitDataNotNull?rtId=" + t.RtId + "&dataSource=1&tName=" + System.Uri.EscapeDataString(table.RefName)))["rs"];
+            Assert.Equal("", (string)rs.Single()["Item"]);
+        }
+
         /// <summary>
         /// A form's cells show their values in the template's custom formats (ESFormat over the sts of the template's
         /// WebContent): scientific numbers, and times on a 24-hour or, with an AM/PM marker, a 12-hour clock.

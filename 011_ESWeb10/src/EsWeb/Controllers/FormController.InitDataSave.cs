@@ -145,7 +145,7 @@ namespace EsWeb.Controllers
                             }
                             if (isInvalid)
                             {
-                                rs.Add(names.ToDictionary(o => o, o => (string)r[o]));
+                                rs.Add(names.ToDictionary(o => o, o => r[o].ToString()));
                                 // The result is capped at 200 invalid rows, the same as the
                                 // database path.
                                 if (rs.Count >= 200) break;
