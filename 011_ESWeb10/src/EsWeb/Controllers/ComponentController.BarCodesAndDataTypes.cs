@@ -311,7 +311,6 @@ namespace EsWeb.Controllers
             ESStd2dBarCodeRepo ss = new ESStd2dBarCodeRepo();
             ss.Connect(st, "", "");
             ESStd2dBarCode std = FillStdBarCode(id, splitChars, codeType, hasLogo, logoPath, otherCanUpd, splitChar, parts, pureBarcode, fontName, fontSize, errorCorrectionLevel, protectiveStrip, webUrl);
-            std.Name = name;
             std.ClassId = parent;
 
             // The name check runs only for a new record or when the name differs from the stored
@@ -319,8 +318,9 @@ namespace EsWeb.Controllers
             if (std.Id == 0 || std.Name != name)
             {
                 string err = "";
-                if (!ss.CheckExists(std.Name, ref err)) EchoError(-1, err);
+                if (!ss.CheckExists(name, ref err)) EchoError(-1, err);
             }
+            std.Name = name;
 
             if (!ss.Save(ref std)) EchoError(ss);
             return Api();
