@@ -438,7 +438,7 @@ namespace EsWeb.Controllers
                     } 
                 }
 
-                if (fld.UseText || sf.BaseType == (int)CESEnum_BaseType.esBaseTypeString)
+                if (fld.UseText || sf.BaseType == (int)CESEnum_BaseType.esBaseTypeString || sf.IsReturnText)
                 {
                     IESRecordset rcd = null;
                     var ru = new cRuleAgent();
