@@ -1,3 +1,4 @@
+using System;
 using System.Linq;
 using Newtonsoft.Json.Linq;
 using Xunit;
@@ -6,7 +7,8 @@ namespace EsWeb.Tests
 {
     /// <summary>
     /// The modules' pages: an open-API key saved (ModuleController, api/Module/…) that the web API then takes, and a
-    /// class of the standard lists (ComponentController, api/Component/…) saved into the tree and the components' menu, and deleted.
+    /// class of the standard lists (ComponentController, api/Component/…) saved into the tree and the components' menu, and deleted,
+    /// and a 2D barcode standard saved and renamed.
     /// </summary>
     [Collection("site")]
     public class ModuleTests
@@ -50,6 +52,26 @@ namespace EsWeb.Tests
             LoggedIn.Ok(web.Post("api/Component/SaveStdClass", new { name, parent = 0, type = 5 }));
             JToken root = LoggedIn.Ok(web.Get("api/Component/GetStdMenu")).Single(r => (string)r["Id"] == "StdList");
             Assert.Contains(root["Children"], c => (string)c["Name"] == name);
+        }
+
+        /// <summary>
+        /// A 2D barcode standard (SaveStdBarCode) renamed to another's name is refused; saved again under its own name, it
+        /// passes.
+        /// </summary>
+        [Fact]
+        public void ABarcodeRenamedToAnothersNameIsRefused()
+        {
+            var web = new LoggedIn(m_site, m_site.NewUserInRole("Pw-12345", "Administrators"));
+            string first = m_site.Unique("Label"), second = m_site.Unique("Label");
+            Func<int, string, JObject> save = (id, name) => web.PostJson("api/Component/SaveStdBarCode", new { id, name, parent = 0,
+                splitChars = "", codeType = CESEnum_CodeType.kQRCode, hasLogo = false, logoPath = "", otherCanUpd = true, splitChar = "",
+                parts = new[] { new { Val = "No", Id = 0 } }, pureBarcode = true, fontName = "", fontSize = 0, errorCorrectionLevel = 1,
+                protectiveStrip = false, webUrl = "" });
+            LoggedIn.Ok(save(0, first));
+            LoggedIn.Ok(save(0, second));
+            int secondId = Convert.ToInt32(m_site.Scalar("select StdId from ES_FillStd where StdName = '" + second + "'"));
+            Assert.True((int?)save(secondId, first)["ret"] != 0);
+            LoggedIn.Ok(save(secondId, second));
         }
     }
 }

@@ -3712,6 +3712,14 @@ create or replace view ES_v_SmCmdFill as
 select a.*, cast(null as int) as AppId, cast(null as varchar) as CmdName, cast(null as int) as CmdType, cast(null as varchar) as CmdDesc, cast(null as varchar) as Db
 from ES_SmFill a
 ;
+-- ES_v_Std2dBarcode: the 2D barcode standards (ES_FillStd, StdType 8) with their settings (ES_2dBarcode).
+create or replace view ES_v_Std2dBarcode as
+select a.*, b.PartNum, b.SplitChars, b.CodeType, b.PartsDesc, b.LogoFileName, b.LogoImgData, b.PureBarcode, b.TextStyle,
+    b.ErrorCorrectionLevel, b.ProtectiveStrip, b.WebUrl
+from ES_FillStd a
+left join ES_2dBarcode b on b.StdId = a.StdId
+where a.StdType = 8
+;
 -- ES_v_StdClass: the code names no source for SuperFullName, Level; NULL here.
 create or replace view ES_v_StdClass as
 select a.*, cast(null as varchar) as SuperFullName, cast(null as bigint) as Level
