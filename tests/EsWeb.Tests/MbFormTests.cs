@@ -1,3 +1,4 @@
+using System.Linq;
 using CLDBCommon;
 using ES_Tests;
 using Lorsario.Zenvaro.Core;
@@ -88,6 +89,34 @@ namespace EsWeb.Tests
 
             Assert.Equal("A " + next + ",B " + (next + 1), m_site.Scalar("select string_agg(r.RangeTitle || ' ' || r.PageId, ',' order by r.RangeTitle) from ES_MbRange r"
                 + " join ES_MbScenario s on s.ScenarioId = r.ScenarioId where s.FuncId = " + func.FuncId));
+        }
+
+        /// <summary>
+        /// A list's filter (GetStdListFilter) gives the values of a number field that the list shows by its text.
+        /// </summary>
+        [Fact]
+        public void AListsFilterGivesTheValuesOfANumberFieldShownByText()
+        {
+            ESUser admin = m_site.NewUserInRole("Pw-12345", "Administrators");
+            ESRtTable table = null;
+            m_site.NewTemplate(m_site.As(admin), ref table, new ESRtField { Name = "Qty", RealName = "Qty", BaseType = CESEnum_BaseType.esBaseTypeNum });
+            Site.Exec(m_site.Dba(), "insert into " + table.Name + " (Qty) values (3), (5)");
+            var tables = new ESDBTableRepo();
+            tables.Connect(m_site.AdminSt());
+            ESDBTable dt = tables.GetAll(new CESType_FilterTable { dtNames = table.Name }, true).Item(table.Name);
+            ESDBField qty = dt.Fields.Cast<ESDBField>().Single(f => f.Name == "Qty");
+            var list = new ECLBO.ESStdList { Name = m_site.Unique("Stock") };
+            list.Ds.DsType = 1;
+            list.Ds.DtId = dt.Id;
+            list.Ds.DtName = dt.Name;
+            list.AddListFld(new ECLBO.CESType_ListFld { FldId = qty.Id, FldName = qty.Name, DispName = "Qty", BaseType = (int)qty.BaseType, IsReturnText = true });
+            var lists = new ClESDataWs.ESStdListRepo();
+            lists.Connect(m_site.AdminSt());
+            Assert.True(lists.Add(ref list), lists.ErrDescription);
+
+            var web = new LoggedIn(m_site, admin);
+            JToken data = LoggedIn.Ok(web.PostJson("api/MbForm/GetStdListFilter", new { stdId = list.Id, filterFlds = new[] { new { FldId = qty.Id.ToString(), UseText = false } } }));
+            Assert.Equal("3,5", string.Join(",", data.Single()["vals"].Select(v => (string)v).OrderBy(v => v)));
         }
 
         /// <summary>

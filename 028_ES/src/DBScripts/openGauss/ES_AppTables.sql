@@ -3720,6 +3720,17 @@ from ES_FillStd a
 left join ES_2dBarcode b on b.StdId = a.StdId
 where a.StdType = 8
 ;
+-- ES_v_StdList: the standard lists (ES_FillStd, StdType 5) with their options (ES_StdList) and their table's name
+-- (ES_DataTable).
+create or replace view ES_v_StdList as
+select a.StdId, a.StdName, a.StdType, a.BuiltIn, a.BuiltInId, a.DsType, a.DtId, a.Filter, a.Expr, a.CreUId, a.CreUName, a.CreTime,
+    a.UpdUId, a.UpdUName, a.UpdTime, a.OtherCanUpd, a.GrpExpr, a.UseIsNull, a.ClassId, a.Path, a.ClassFullName, l.HasGrp, l.IsDistinct,
+    d.DtName, l.ShowByFilter, l.NoPage, l.RepeatSel, l.PageSize, l.QryType, l.ThumbShowInGrid, l.MouseEnterShowPic
+from ES_FillStd a
+left join ES_StdList l on l.StdId = a.StdId
+left join ES_DataTable d on d.DtId = a.DtId
+where a.StdType = 5
+;
 -- ES_v_StdClass: the code names no source for SuperFullName, Level; NULL here.
 create or replace view ES_v_StdClass as
 select a.*, cast(null as varchar) as SuperFullName, cast(null as bigint) as Level
