@@ -75,7 +75,7 @@ namespace ClESDataWs
             MainTable.AddAk("StdName,StdType");
 
             //StdList, StdFld, StdFilter
-            AddSubTable("ES_StdList");
+            AddSubTable("ES_StdList", "", "", "", false, Enum_SaveAction.add_upd, Enum_RelaType.One2One);
             AddFldInSub("ES_StdList", "StdId", ESDataTypes.esdtInteger, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true, CESEnum_SysId.none, false, "", true);
             AddFldInSub("ES_StdList", "HasGrp", ESDataTypes.esdtInteger, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", true);
             AddFldInSub("ES_StdList", "IsDistinct", ESDataTypes.esdtInteger, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false, "", true);

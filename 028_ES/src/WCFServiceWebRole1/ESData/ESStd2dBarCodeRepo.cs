@@ -53,7 +53,7 @@ namespace WCFServiceWebRole1.ESData
             // Names need only be unique within one template type.
             MainTable.AddAk("StdName,StdType");
 
-            AddSubTable("ES_2dBarcode", "", "", "");
+            AddSubTable("ES_2dBarcode", "", "", "", false, Enum_SaveAction.add_upd, Enum_RelaType.One2One);
             AddFldInSub("ES_2dBarcode", "StdId", ESDataTypes.eInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, true);
             AddFldInSub("ES_2dBarcode", "PartNum", ESDataTypes.eInt, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 0, false, CESEnum_SysId.none, false);
             AddFldInSub("ES_2dBarcode", "SplitChars", ESDataTypes.eString, GetDisplayName(Enum_DispName.ES_HomeInfo_Id), "", 20, false, CESEnum_SysId.none, false);
