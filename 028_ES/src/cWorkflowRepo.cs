@@ -506,7 +506,7 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
-    /// The field settings of task tId (ES_WftFld).
+    /// The field settings of task tId (ES_WftFld), each with its table's and field's names (ES_v_Rtfs).
     /// </summary>
     public void InitWftFlds(string rtId, int tId, ref cWftFlds flds)
     {
@@ -519,6 +519,14 @@ public class cWorkflowRepo : BOSet1
         {
             CESType_wftFld fld = new CESType_wftFld();
             fld.RtfId = rs.get_fieldsInt("RtfId");
+            cESParams rtfWhere = new cESParams();
+            rtfWhere.SetInt(0, "RtfId", fld.RtfId);
+            IESRecordset rtf = m_oDba.SelectTable("ES_v_Rtfs", "DtName,FldName", rtfWhere);
+            if (rtf != null && !rtf.eof)
+            {
+                fld.DtName = rtf.get_fieldsText("DtName");
+                fld.RtfName = rtf.get_fieldsText("FldName");
+            }
             fld.Editable = rs.get_fieldsInt("Editable") != 0;
             fld.Hidden = rs.get_fieldsInt("Hidden") != 0;
             fld.ClearAtBack = rs.get_fieldsInt("ClearAtBack") != 0;
