@@ -506,7 +506,7 @@ public class cWorkflowRepo : BOSet1
     }
 
     /// <summary>
-    /// The field settings of task tId (ES_WftFld), each with its table's and field's names (ES_v_Rtfs).
+    /// The field settings of task tId (ES_WftFld), each with its table's and field's names, table id and virtual flag (ES_v_Rtfs).
     /// </summary>
     public void InitWftFlds(string rtId, int tId, ref cWftFlds flds)
     {
@@ -521,11 +521,13 @@ public class cWorkflowRepo : BOSet1
             fld.RtfId = rs.get_fieldsInt("RtfId");
             cESParams rtfWhere = new cESParams();
             rtfWhere.SetInt(0, "RtfId", fld.RtfId);
-            IESRecordset rtf = m_oDba.SelectTable("ES_v_Rtfs", "DtName,FldName", rtfWhere);
+            IESRecordset rtf = m_oDba.SelectTable("ES_v_Rtfs", "DtName,FldName,RttId,IsVirtual", rtfWhere);
             if (rtf != null && !rtf.eof)
             {
                 fld.DtName = rtf.get_fieldsText("DtName");
                 fld.RtfName = rtf.get_fieldsText("FldName");
+                fld.RttId = rtf.get_fieldsInt("RttId");
+                fld.IsVirtual = rtf.get_fieldsInt("IsVirtual") != 0;
             }
             fld.Editable = rs.get_fieldsInt("Editable") != 0;
             fld.Hidden = rs.get_fieldsInt("Hidden") != 0;
