@@ -59,5 +59,32 @@ namespace EsWeb.Tests
             LoggedIn.Ok(web.PostJson("api/TmpDesign/SaveAttchJoinFields", new { id = linkId, rttId = table.Id, dt = table.Name, flds = new[] { new { Name = "Linked2", Expr = "2 + 3" } } }));
             Assert.Equal("Linked2,Total", m_site.Scalar("select string_agg(Name, ',' order by Name) from ES_AttchFld where RttId = " + table.Id));
         }
+
+        /// <summary>Deleting a field (DelFlds) deletes the attached fields bound to it, not those bound to a field whose id is a
+        /// part of its id's digits.</summary>
+        [Fact]
+        public void DeletingAFieldKeepsTheAttachedFieldsOfAFieldWhoseIdIsPartOfItsId()
+        {
+            ESUser designer = m_site.NewUserInRole("Pw-12345", "Administrators");
+            ESRtTable table = null;
+            cTmp t = m_site.NewTemplate(m_site.As(designer), ref table);
+            int itemId = table.Fields[0].Id;
+            Site.Exec(m_site.Dba(), "insert into ES_DesignAcl (UserId, ObjId, Dgn) values (" + designer.Id + ", " + t.ObjId + ", 1)");
+            var web = new LoggedIn(m_site, designer);
+            // The table goes back to design and gets a field Qty, whose id (the field counter moved on) is Item's followed by a 0.
+            LoggedIn.Ok(web.Post("api/TmpDesign/CancelTable", new { RttId = table.Id }));
+            Site.Exec(m_site.Dba(), "update ES_SysId set maxId = " + (itemId * 10 - 1) + " where idName = " + (int)CESEnum_SysId.SysIdRtfId);
+            var rr = new ESRtTableRepo();
+            rr.Connect(m_site.As(designer), "", "");
+            table = rr.GetOne(table.Id);
+            table.Fields.Add(new ESRtField { Name = "Qty", RealName = "Qty", BaseType = CESEnum_BaseType.esBaseTypeString, L = 10, RtId = t.RtId });
+            Assert.True(rr.UpdateFlds(ref table), rr.ErrDescription);
+            LoggedIn.Ok(web.Post("api/TmpDesign/CreateTable", new { RttId = table.Id }));
+            LoggedIn.Ok(web.Post("api/TmpDesign/SaveAttchComputeField", new { id = 0, rttId = table.Id, name = "ItemNote", expr = "1 + 2", bindRtfId = itemId }));
+            LoggedIn.Ok(web.Post("api/TmpDesign/SaveAttchComputeField", new { id = 0, rttId = table.Id, name = "QtyNote", expr = "2 + 3", bindRtfId = itemId * 10 }));
+
+            LoggedIn.Ok(web.Post("api/TmpDesign/DelFlds", new { fldIds = (itemId * 10) + ",", RttId = table.Id, RtId = t.RtId }));
+            Assert.Equal("ItemNote", m_site.Scalar("select string_agg(Name, ',' order by Name) from ES_AttchFld where RttId = " + table.Id));
+        }
     }
 }

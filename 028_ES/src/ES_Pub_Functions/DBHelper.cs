@@ -1663,7 +1663,7 @@ namespace ES_Pub_Functions
                     sql = "select * from sysobjects where name=? and subtype$ = 'UTAB' and SCHID=CURRENT_SCHID";
                 }
                 else if (dba.DBMSType == DBMSTypes.dtmsKingBase //人大金仓
-                         || DBMSTypes.dtmsOpenGauss == dba.DBMSType)
+                         || DBMSTypes.dtmsOpenGauss == dba.DBMSType || DBMSTypes.PostgreSQL == dba.DBMSType)
                 {
                     sql = "SELECT * FROM information_schema.TABLES WHERE table_schema=CURRENT_SCHEMA AND table_name=?";
                 }
