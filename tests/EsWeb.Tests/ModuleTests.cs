@@ -1,5 +1,7 @@
 using System;
 using System.Linq;
+using ES_Pub_Functions;
+using Lorsario.Zenvaro.Core;
 using Newtonsoft.Json.Linq;
 using Xunit;
 
@@ -8,7 +10,7 @@ namespace EsWeb.Tests
     /// <summary>
     /// The modules' pages: an open-API key saved (ModuleController, api/Module/…) that the web API then takes, and a
     /// class of the standard lists (ComponentController, api/Component/…) saved into the tree and the components' menu, and deleted,
-    /// and a 2D barcode standard saved and renamed.
+    /// a 2D barcode standard saved and renamed; a data table's index saved, created and listed.
     /// </summary>
     [Collection("site")]
     public class ModuleTests
@@ -72,6 +74,22 @@ namespace EsWeb.Tests
             int secondId = Convert.ToInt32(m_site.Scalar("select StdId from ES_FillStd where StdName = '" + second + "'"));
             Assert.True((int?)save(secondId, first)["ret"] != 0);
             LoggedIn.Ok(save(secondId, second));
+        }
+
+        /// <summary>A data table's index saved by the designer (SaveDtIndex) is created on the table and listed (GetDtIndex).</summary>
+        [Fact]
+        public void ADataTablesSavedIndexIsCreatedAndListed()
+        {
+            ESUser designer = m_site.NewUserInRole("Pw-12345", "Administrators");
+            ESRtTable table = null;
+            m_site.NewTemplate(m_site.As(designer), ref table);
+            var web = new LoggedIn(m_site, designer);
+            int fldId = (int)LoggedIn.Ok(web.Get("api/Component/GetDtIndex?id=" + table.DtId))["fields"].Single(f => (string)f["name"] == "Item")["id"];
+
+            LoggedIn.Ok(web.PostJson("api/Component/SaveDtIndex", new { id = table.DtId, list = new[] { new { Id = 0, Name = table.Name + "_item", IdxFlds = new[] { new { FldId = fldId, OrderBy = 1 } } } } }));
+            JToken idx = LoggedIn.Ok(web.Get("api/Component/GetDtIndex?id=" + table.DtId))["idxes"].Single(i => (string)i["name"] == table.Name + "_item");
+            Assert.Equal(fldId, (int)idx["flds"].Single()["fdid"]);
+            Assert.True(DBHelper.CheckIndexExists(m_site.Dba(), table.Name, table.Name + "_item"));
         }
     }
 }

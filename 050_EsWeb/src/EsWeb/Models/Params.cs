@@ -42,7 +42,15 @@ namespace EsWeb.Models
         public string Name { get; set; }
         public bool IsClustered { get; set; }
         public bool IsUnique { get; set; }
-        public List<CESType_IdxFld> IdxFlds { get; set; } = new List<CESType_IdxFld>();
+        public List<DBIndexFldModel> IdxFlds { get; set; } = new List<DBIndexFldModel>();
+    }
+
+    /// <summary>A column of a table index as the designer posts it: its field and order (the model binder sets properties,
+    /// which CESType_IdxFld lacks).</summary>
+    public class DBIndexFldModel
+    {
+        public int FldId { get; set; }
+        public CESEnum_OrdType OrderBy { get; set; }
     }
 
     /// <summary>A file-server folder to restore (its server, account and path).</summary>
