@@ -49,6 +49,8 @@ Public Class TableDialogTests
         ' Saved at once (cESM.SaveTabFld): the table read again has the renamed field.
         Dim saved As ESRtField = repo.GetAll(tmp.RtId, True, False, False).Item(table.Name).Fields.Item("Article")
         Assert.Equal("What is ordered", saved.Prompt)
+        ' The table's column is renamed with it.
+        Assert.Equal(1L, CLng(db.Dba().ExecQuery("select count(*) from information_schema.columns where table_name = '" & field.DtName.ToLower() & "' and column_name = 'article'").fields(0)))
     End Sub
 
     ''' <summary>Fingerprint input turned off on a field that compared fingerprints against a template table: the

@@ -1842,6 +1842,11 @@ namespace ES_Pub_Functions
                     sql += "end;";
                     sql = string.Format(sql, tableName, oldName, "nvarchar", newType, notNull ? "set" : "drop");
                 }
+                else if (DBMSTypes.PostgreSQL == dba.DBMSType)
+                {
+                    sql = "alter table \"{0}\" alter column \"{1}\" TYPE {2} USING \"{1}\"::{2}, alter column \"{1}\" {3} not null";
+                    sql = string.Format(sql, EscapeQuotedIdent(tableName), EscapeQuotedIdent(oldName), newType, notNull ? "set" : "drop");
+                }
                 else
                 {
                     throw new Exception("ModifyFldType Not Supported");
@@ -1861,7 +1866,7 @@ namespace ES_Pub_Functions
                         sql = string.Format("alter table \"{0}\" alter column \"{1}\" RENAME TO \"{2}\"", EscapeQuotedIdent(tableName), EscapeQuotedIdent(oldName), EscapeQuotedIdent(newName));
                     }
                     else if (DBMSTypes.dtmsOpenGauss == dba.DBMSType
-                        || DBMSTypes.dtmsKingBase == dba.DBMSType)
+                        || DBMSTypes.dtmsKingBase == dba.DBMSType || DBMSTypes.PostgreSQL == dba.DBMSType)
                     {
                         sql = string.Format("alter table \"{0}\" RENAME COLUMN \"{1}\" TO \"{2}\"", EscapeQuotedIdent(tableName), EscapeQuotedIdent(oldName), EscapeQuotedIdent(newName));
                     }
@@ -1902,7 +1907,7 @@ namespace ES_Pub_Functions
                         sql = string.Format("alter table \"{0}\" alter column \"{1}\" RENAME TO \"{2}\"", EscapeQuotedIdent(tableName), EscapeQuotedIdent(oldName), EscapeQuotedIdent(newName));
                     }
                     else if (DBMSTypes.dtmsOpenGauss == dba.DBMSType
-                        || DBMSTypes.dtmsKingBase == dba.DBMSType)
+                        || DBMSTypes.dtmsKingBase == dba.DBMSType || DBMSTypes.PostgreSQL == dba.DBMSType)
                     {
                         sql = string.Format("alter table \"{0}\" RENAME COLUMN \"{1}\" TO \"{2}\"", EscapeQuotedIdent(tableName), EscapeQuotedIdent(oldName), EscapeQuotedIdent(newName));
                     }
