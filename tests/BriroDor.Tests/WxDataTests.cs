@@ -69,6 +69,27 @@ namespace ES_Tests
         }
 
         [Fact]
+        public void AQueryShowsEachRowsLinkedCaseByItsName()
+        {
+            ESRtTable lt = null;
+            db.NewTemplate(st, ref lt, new ESRtField { Name = "Lnk", RealName = "Lnk", BaseType = CESEnum_BaseType.esBaseTypeLink, L = 20 });
+            string c1 = db.Unique("c"), c2 = db.Unique("c");
+            EsDatabase.Exec(db.Dba(), "insert into ES_RepCase (RcId, RcDesc) values ('" + c1 + "', 'First case'), ('" + c2 + "', 'Second case')");
+            EsDatabase.Exec(db.Dba(), "insert into " + lt.Name + " (Item, Lnk) values ('Apple', '" + c1 + "'), ('Banana', '" + c2 + "')");
+            EsWxQryManager m = new EsWxQryManager(EsDatabase.AppDb);
+            EsWxQry q = new EsWxQry { QryName = db.Unique("q"), DtName = lt.Name };
+            q.FldList = new List<EsWxQryFld> {
+                new EsWxQryFld { FldName = "Item", RealName = "Item", Checked = true, OrdType = (int)CESEnum_OrdType.eOrderByAsc },
+                new EsWxQryFld { FldName = "Lnk", RealName = "Lnk", Checked = true, BaseType = (int)CESEnum_BaseType.esBaseTypeLink } };
+            Assert.True(m.Save(q, st), m.Err.ErrDescription);
+
+            int pageNo = 1, pageCount = 0, total = 0;
+            CESTypeConnState s = st;
+            DataTable dt = m.DoQry(m.GetAll("QryName=@n", new { n = q.QryName }).Single().Id, "", 10, ref pageNo, ref pageCount, ref total, ref q, ref s);
+            Assert.Equal(new[] { "Apple:First case", "Banana:Second case" }, dt.Rows.Cast<DataRow>().Select(r => r[0] + ":" + r[1]).OrderBy(v => v));
+        }
+
+        [Fact]
         public void ReplyRuleIsSavedAndExecutedIntoTheReplyText()
         {
             EsWxReplyRuleManager m = new EsWxReplyRuleManager(EsDatabase.AppDb);

@@ -139,11 +139,14 @@ namespace BriroDor.Models
             List<string> colNamesNeedTr = new List<string>();
             string caseLinkNos = "";
             Dictionary<string, string> caseNames = new Dictionary<string, string>();
+            int fldNo = 0;
             foreach (var item in wxQry.FldList)
             {
+                fldNo += 1;
                 if (item.BaseType == (int)CESEnum_BaseType.esBaseTypeLink)
                 {
-                    colNamesNeedTr.Add(item.FldName);
+                    // The spec names its columns F1, F2, ... in the fields' order (GetQrySpec).
+                    colNamesNeedTr.Add("F" + fldNo);
                 }
             }
             if (colNamesNeedTr.Count == 0 || dt == null)
@@ -172,6 +175,7 @@ namespace BriroDor.Models
                 {
                     caseNames.Add(ado.get_fieldsText("Nos"), ado.get_fieldsText("CaseName"));
                 }
+                ado.MoveNext();
             }
 
             foreach (DataRow row in dt.Rows)
