@@ -75,7 +75,7 @@ namespace ES_Tests
             db.NewTemplate(st, ref lt, new ESRtField { Name = "Lnk", RealName = "Lnk", BaseType = CESEnum_BaseType.esBaseTypeLink, L = 20 });
             string c1 = db.Unique("c"), c2 = db.Unique("c");
             EsDatabase.Exec(db.Dba(), "insert into ES_RepCase (RcId, RcDesc) values ('" + c1 + "', 'First case'), ('" + c2 + "', 'Second case')");
-            EsDatabase.Exec(db.Dba(), "insert into " + lt.Name + " (Item, Lnk) values ('Apple', '" + c1 + "'), ('Banana', '" + c2 + "')");
+            EsDatabase.Exec(db.Dba(), "insert into " + lt.Name + " (Item, Lnk) values ('Apple', '" + c1 + "'), ('Banana', '" + c2 + "'), ('Cherry', null)");
             EsWxQryManager m = new EsWxQryManager(EsDatabase.AppDb);
             EsWxQry q = new EsWxQry { QryName = db.Unique("q"), DtName = lt.Name };
             q.FldList = new List<EsWxQryFld> {
@@ -86,7 +86,7 @@ namespace ES_Tests
             int pageNo = 1, pageCount = 0, total = 0;
             CESTypeConnState s = st;
             DataTable dt = m.DoQry(m.GetAll("QryName=@n", new { n = q.QryName }).Single().Id, "", 10, ref pageNo, ref pageCount, ref total, ref q, ref s);
-            Assert.Equal(new[] { "Apple:First case", "Banana:Second case" }, dt.Rows.Cast<DataRow>().Select(r => r[0] + ":" + r[1]).OrderBy(v => v));
+            Assert.Equal(new[] { "Apple:First case", "Banana:Second case", "Cherry:" }, dt.Rows.Cast<DataRow>().Select(r => r[0] + ":" + r[1]).OrderBy(v => v));
         }
 
         [Fact]

@@ -182,7 +182,10 @@ namespace BriroDor.Models
             {
                 foreach (var colName in colNamesNeedTr)
                 {
-                    row[colName] = caseNames[row[colName].ToString()];
+                    if (caseNames.ContainsKey(row[colName].ToString()))
+                    {
+                        row[colName] = caseNames[row[colName].ToString()];
+                    }
                 }
             }
 
