@@ -162,6 +162,17 @@ Public Class PagesBeforeLoginTests
         End Using
     End Sub
 
+    ''' <summary>Two requests' verification codes (each request's own ESImgCode, as getImgCode.aspx makes it) stay apart: the
+    ''' first reads its own code and picture after the second has drawn a longer one.</summary>
+    <Fact>
+    Public Sub TwoRequestsKeepTheirOwnVerificationCodes()
+        Dim first As New Global.ESWeb10.ESWeb10.ESImgCode, other As New Global.ESWeb10.ESWeb10.ESImgCode
+        first.CharNum = 4
+        other.CharNum = 6
+        Assert.True(first.CreateImg() And other.CreateImg())
+        Assert.Equal("4 48", first.Code.Length & " " & first.Img.Width)
+    End Sub
+
     ''' <summary>A check of the verification code without a code, or a call without an operation type, answers its error number and message.</summary>
     <Fact>
     Public Sub AMissingCodeOrTypeAnswersItsError()

@@ -2,70 +2,70 @@ Imports Microsoft.VisualBasic
 Imports System
 Namespace ESWeb10.ESWeb10
 ''' <summary>
-''' All settings and results are Shared, so every caller in the process reads and writes the same
-''' fields. Code and Img hold the output of the most recent CreateImg call.
+''' Each instance (one a request) holds its own settings and results. Code and Img hold the output of
+''' its most recent CreateImg call.
 ''' </summary>
 Public Class ESImgCode
-    Private Shared miCharNum As Integer = 4
-    Private Shared miCharMode As Integer = 1
-    Private Shared miVerityMode As Integer = 0
-    Private Shared msFont As String = "Arial"
-    Private Shared miWidth As Integer = 0
-    Private Shared miHeight As Integer = 20
+    Private miCharNum As Integer = 4
+    Private miCharMode As Integer = 1
+    Private miVerityMode As Integer = 0
+    Private msFont As String = "Arial"
+    Private miWidth As Integer = 0
+    Private miHeight As Integer = 20
     Private Const miFontSize As Integer = 12
     Private Const miConstWidthDegree As Integer = 12
     Private Const miConstHeight As Integer = 20
-    Private Shared msCode As String
-    Private Shared mImg As Drawing.Image
-    Private Shared miErrNumber As Integer
-    Private Shared msErrDescription As String
+    Private msCode As String
+    Private mImg As Drawing.Image
+    Private miErrNumber As Integer
+    Private msErrDescription As String
 
-    Public Shared WriteOnly Property CharNum() As Integer
+    Public WriteOnly Property CharNum() As Integer
         Set(ByVal Value As Integer)
             miCharNum = Value
         End Set
     End Property
-    Public Shared WriteOnly Property CharMode() As Integer
+    Public WriteOnly Property CharMode() As Integer
         Set(ByVal Value As Integer)
             miCharMode = Value
         End Set
     End Property
-    Public Shared WriteOnly Property VerityMode() As Integer
+    Public WriteOnly Property VerityMode() As Integer
         Set(ByVal Value As Integer)
             miVerityMode = Value
         End Set
     End Property
-    Public Shared WriteOnly Property Font() As String
+    Public WriteOnly Property Font() As String
         Set(ByVal Value As String)
             msFont = Value
         End Set
     End Property
-    Public Shared WriteOnly Property ImgWidth() As Integer
+    Public WriteOnly Property ImgWidth() As Integer
         Set(ByVal Value As Integer)
             miWidth = Value
         End Set
     End Property
-    Public Shared WriteOnly Property ImgHeight() As Integer
+    Public WriteOnly Property ImgHeight() As Integer
         Set(ByVal Value As Integer)
             miHeight = Value
         End Set
     End Property
-    Public Shared ReadOnly Property Code() As String
+    Public ReadOnly Property Code() As String
         Get
             Return msCode
         End Get
     End Property
-    Public Shared ReadOnly Property Img() As Drawing.Image
+    Public ReadOnly Property Img() As Drawing.Image
         Get
             Return mImg
         End Get
     End Property
-    Public Shared ReadOnly Property ErrNumber() As Integer
+    Public ReadOnly Property ErrNumber() As Integer
         Get
             Return miErrNumber
         End Get
     End Property
-    Public Shared ReadOnly Property ErrDescription() As String
+    Public ReadOnly Property ErrDescription() As String
         Get
             Return msErrDescription
         End Get
@@ -77,7 +77,7 @@ Public Class ESImgCode
     '参  数：无
     '返回值：布尔
     '**************************************************
-    Public Shared Function CreateImg() As Boolean
+    Public Function CreateImg() As Boolean
         Dim bmp As Drawing.Bitmap
         Dim gp As Drawing.Graphics
         Dim RndBrush As Drawing.Drawing2D.LinearGradientBrush
@@ -149,7 +149,7 @@ Public Class ESImgCode
     '参  数：无
     '返回值：字符串
     '**************************************************
-    Private Shared Function GetRandomCode() As String
+    Private Function GetRandomCode() As String
         Dim i As Integer
         Dim sRandomCode As String = ""
 
@@ -181,7 +181,7 @@ Public Class ESImgCode
     ''' With VerityMode 0, the default, the comparison ignores case; any other value needs an exact
     ''' ordinal match. In mode 0 a Nothing argument throws.
     ''' </summary>
-    Public Shared Function GetVerity(ByVal vfcode As String, ByVal imgcode As String) As Boolean
+    Public Function GetVerity(ByVal vfcode As String, ByVal imgcode As String) As Boolean
         '--是否大小写敏感，大小写不敏感，都转化为大写
         If miVerityMode.Equals(0) Then imgcode = imgcode.ToUpper : vfcode = vfcode.ToUpper()
         If vfcode.Equals(imgcode) Then
