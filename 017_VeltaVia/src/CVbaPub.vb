@@ -258,6 +258,8 @@ Imports ESEventProvider
 
 
             For inD = 1 To colField.Count
+                ' A simple table's field takes its last item only.
+                If destTab.Style = CESEnum_TabStyle.simple AndAlso inD < colField.Count Then Continue For
 
                 If (destTab.Style <> CESEnum_TabStyle.simple AndAlso destTab.Style <> CESEnum_TabStyle.cross) OrElse _
                     (destTab.Style = CESEnum_TabStyle.simple AndAlso inD = colField.Count) Then
