@@ -161,7 +161,7 @@ Error_Handle:
             ' ''用新的templdate值替代选择的权限表单，考虑导入的可选字段，包括横表
             g_oOperator.InsertTemplate("", filePath, CESEnum_BookType.BkGeneral)
             If Not g_oOperator.CopyCaseFiles(g_newConnState.loginInfo.workDir & "\CaseModels\" & activeCaseBook.KK, activeCaseBook.FullName, "", newKK) Then
-                strErrInfo = ResourceControl.LoadResString("", "")
+                strErrInfo = ResourceControl.LoadResString("", "复制表单文件出错")
                 Exit Try
             End If
 
