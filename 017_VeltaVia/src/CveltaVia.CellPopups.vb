@@ -236,11 +236,11 @@ Partial Public Class CveltaVia
             oTree = SimpleQry.GetTree(stdFldName)
 
             ' The override name is stored on the field only when no explicit name was given or
-            ' UseTreeObj is off. The loaded tree is cached in either case.
+            ' UseTreeObj is off. The loaded tree is cached on the field only together with its name.
             If stdName = "" Or Not g_oUserOpt.UseTreeObj Then
                 If oActF.stdName <> stdFldName Then oActF.stdName = stdFldName
             End If
-            oActF.stdObject = oTree
+            If oActF.stdName = stdFldName Then oActF.stdObject = oTree
         Else
             oTree = oActF.stdObject
         End If
