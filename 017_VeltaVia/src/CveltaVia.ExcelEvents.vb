@@ -90,12 +90,12 @@ Partial Public Class CveltaVia
 
         '判断
         Dim isMerge As Boolean
-        ' A merged target is used as given; otherwise its merge start cell is looked up. The
+        ' An unmerged target is used as given; a merged one has its merge start cell looked up. The
         ' four values in mInfo are passed on in order.
         isMerge = g_oOperator.IsMerged(target)
 
         Dim mInfo As Object(), tarRange As Object
-        If isMerge Then
+        If Not isMerge Then
             tarRange = target
         Else
             tarRange = g_oOperator.MergeStartCell(target)
