@@ -122,6 +122,28 @@ namespace EsWeb.Tests
         }
 
         /// <summary>
+        /// A template's sheet previews as an image (WebBookRepo.GetSheetImage) with the text of its cells, one in a style
+        /// that names a font of the book and one with no style.
+        /// </summary>
+        [Fact]
+        public void TheSheetsPreviewDrawsTheTextOfCellsWithAndWithoutAStyle()
+        {
+            ESUser u = m_site.NewUser("Pw-12345");
+            ESRtTable table = null;
+            cTmp t = m_site.NewTemplate(m_site.As(u), ref table);
+            var tmps = new cTmpRepo();
+            tmps.Connect(m_site.As(u), "", "");
+            Assert.True(tmps.SaveCss(t.RtId, "<WebContent><bk><sh i='1' n='Sheet1' r1='1' c1='1' rn='2' cn='2'><att><standard height='18' width='56'/></att></sh></bk>"
+                + "<css><fonts><font id='1' name='DejaVu Sans' style='bold'/></fonts><xl id='xl1' fontid='1'/></css>"
+                + "<cs><cssh i='1'><c r1='1' c1='1'><val v='Bolts'/></c><c r1='2' c1='2' xl='xl1'><val v='Nuts'/></c></cssh></cs></WebContent>"), tmps.ErrDescription);
+            var repo = new EsWeb.Utility.ESWebCore.WebBookRepo(new LoggedIn(m_site, u).Conn.m_stateForEsCore3);
+
+            var image = (System.Drawing.Bitmap)repo.GetSheetImage(t.RtId);
+            Assert.True(image != null, repo.ErrDescription);
+            Assert.Contains(Enumerable.Range(0, image.Width * image.Height), i => image.GetPixel(i % image.Width, i / image.Width).R < 128);
+        }
+
+        /// <summary>
         /// A form's cells show their values in the template's custom formats (ESFormat over the sts of the template's
         /// WebContent): scientific numbers, and times on a 24-hour or, with an AM/PM marker, a 12-hour clock.
         /// </summary>

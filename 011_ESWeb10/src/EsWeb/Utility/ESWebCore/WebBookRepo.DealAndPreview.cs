@@ -240,15 +240,15 @@ namespace EsWeb.Utility.ESWebCore
 
 
 
-            // font is expected as "family,size,bold". The size is parsed, so a non-numeric size
-            // throws, but text is always drawn at 9pt. align, shrink and wrap are passed in but
-            // not applied; text is only centred vertically.
+            // font is the id of one of the book's fonts (cssFonts); a cell without one takes the
+            // default family. Text is always drawn at 9pt, bold when the font's style says so.
+            // align, shrink and wrap are passed in but not applied; text is only centred vertically.
             Action<string, int, int, int, int, string, string, bool, bool> drawStr = (txt, x, y, w, h, align, font, shrink, wrap) =>
             {
-                var params_ = font.Split(',');
-                var family = params_[0];
-                var size = int.Parse(params_[1]);
-                var bold = params_[2] == "1" ? FontStyle.Bold : FontStyle.Regular;
+                cssfont f;
+                m_oXlBookData.cssFonts.TryGetValue(font ?? "", out f);
+                var family = f != null && !string.IsNullOrEmpty(f.name) ? f.name : "微软雅黑";
+                var bold = f != null && f.style != null && f.style.Contains("bold") ? FontStyle.Bold : FontStyle.Regular;
                 updSize(x, y, w, h);
                 g.DrawString(txt, new Font(family, 9, bold), Brushes.Black, new RectangleF(x, y, w, h), new StringFormat() { LineAlignment = StringAlignment.Center });
             };
