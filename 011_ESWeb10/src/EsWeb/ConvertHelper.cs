@@ -332,8 +332,8 @@ namespace EsWeb
             }
 
             // Types not listed here, such as double or Guid, fall through with returnObj still
-            // null and become DBNull, so their values are dropped.
-            return returnObj ?? System.DBNull.Value;
+            // null and go on as they are.
+            return returnObj ?? nullobject;
         }
 
         /// <summary>
