@@ -121,6 +121,11 @@ namespace EsWeb.Tests
             Assert.Equal("", (string)rs.Single()["Item"]);
         }
 
+        /// <summary>A sheet of two cells as a template's web content holds it: one in a style that names a font of the book, one with no style.</summary>
+        const string Sheet = "<WebContent><bk><sh i='1' n='Sheet1' r1='1' c1='1' rn='2' cn='2'><att><standard height='18' width='56'/></att></sh></bk>"
+            + "<css><fonts><font id='1' name='DejaVu Sans' style='bold'/></fonts><xl id='xl1' fontid='1'/></css>"
+            + "<cs><cssh i='1'><c r1='1' c1='1'><val v='Bolts'/></c><c r1='2' c1='2' xl='xl1'><val v='Nuts'/></c></cssh></cs></WebContent>";
+
         /// <summary>
         /// A template's sheet previews as an image (WebBookRepo.GetSheetImage) with the text of its cells, one in a style
         /// that names a font of the book and one with no style.
@@ -133,14 +138,31 @@ namespace EsWeb.Tests
             cTmp t = m_site.NewTemplate(m_site.As(u), ref table);
             var tmps = new cTmpRepo();
             tmps.Connect(m_site.As(u), "", "");
-            Assert.True(tmps.SaveCss(t.RtId, "<WebContent><bk><sh i='1' n='Sheet1' r1='1' c1='1' rn='2' cn='2'><att><standard height='18' width='56'/></att></sh></bk>"
-                + "<css><fonts><font id='1' name='DejaVu Sans' style='bold'/></fonts><xl id='xl1' fontid='1'/></css>"
-                + "<cs><cssh i='1'><c r1='1' c1='1'><val v='Bolts'/></c><c r1='2' c1='2' xl='xl1'><val v='Nuts'/></c></cssh></cs></WebContent>"), tmps.ErrDescription);
+            Assert.True(tmps.SaveCss(t.RtId, Sheet), tmps.ErrDescription);
             var repo = new EsWeb.Utility.ESWebCore.WebBookRepo(new LoggedIn(m_site, u).Conn.m_stateForEsCore3);
 
             var image = (System.Drawing.Bitmap)repo.GetSheetImage(t.RtId);
             Assert.True(image != null, repo.ErrDescription);
             Assert.Contains(Enumerable.Range(0, image.Width * image.Height), i => image.GetPixel(i % image.Width, i / image.Width).R < 128);
+        }
+
+        /// <summary>A field's link to an address, set up without parameters, opens that address (EsFuncBook.OpenLink on the template's book).</summary>
+        [Fact]
+        public void AFieldsLinkWithoutParametersOpensItsAddress()
+        {
+            ESUser u = m_site.NewUser("Pw-12345");
+            var site = new ESRtField { Name = "Site", RealName = "Site", BaseType = CESEnum_BaseType.esBaseTypeString, L = 50, LinkType = ESBasic.RuleConfigExp.Enum_LinkType.eLinkToURL };
+            site.FldLinks.Add("", new ESRtFldLink { LinkToUrl = "example.com/a.aspx", LinkPara = "" }, 0);
+            ESRtTable table = null;
+            cTmp t = m_site.NewTemplate(m_site.As(u), ref table, site);
+            var tmps = new cTmpRepo();
+            tmps.Connect(m_site.As(u), "", "");
+            Assert.True(tmps.SaveCss(t.RtId, Sheet), tmps.ErrDescription);
+            var web = new LoggedIn(m_site, u);
+            var book = new EsWeb.Utility.ESWebCore.WebBookRepo(web.Conn.m_stateForEsCore3);
+            Assert.True(book.NewBookForPreview(t.RtId), book.ErrDescription);
+
+            Assert.Equal("http://example.com/a.aspx", new EsWeb.Models.EsFuncBook(web.Conn, null).OpenLink(book, site.Id, 1, 1).sUrl);
         }
 
         /// <summary>

@@ -47,7 +47,7 @@ namespace EsWeb.Utility.ESWebCore {
 
             var thisParams = GetFldLinkParam(rtLink, r, c);
             //没有传参数
-            if (thisParams.Count == 1 && thisParams[0].fld == "") return url;
+            if (thisParams.Count == 0 || thisParams.Count == 1 && thisParams[0].fld == "") return url;
 
             // The join keeps exactly one separator. "a.aspx" becomes "a.aspx?x=1&y=2", "a?b=1"
             // becomes "a?b=1&x=1", and "a?b=1&" becomes "a?b=1&x=1".
@@ -115,7 +115,8 @@ namespace EsWeb.Utility.ESWebCore {
             var thisparas = rtLink.LinkPara;
             // LinkPara is a comma-separated list of "name=fieldId" entries. Each entry may carry
             // ":cond:fill". Once a cond part is present, a fill part must follow it, and both must
-            // be integers.
+            // be integers. A link without parameters has none.
+            if (string.IsNullOrEmpty(thisparas)) return oRet;
             string[] aKvBindString = thisparas.Split(',');
             foreach (string kvstring in aKvBindString) {
                 string[] kvs = kvstring.Split(':');
