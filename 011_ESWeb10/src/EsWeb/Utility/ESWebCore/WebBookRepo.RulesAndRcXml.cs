@@ -550,7 +550,7 @@ namespace EsWeb.Utility.ESWebCore
             string ret = "";
             string retErr = "";
 
-            aRules.Rule_Apply(userBy, rules, inputs, ref expanded, ref hasOp, ref ret, ref retErr, false, sh, r, c, -1, -1, !ordExec);
+            aRules.Rule_Apply(userBy, rules, inputs, ref hasOp, ref expanded, ref ret, ref retErr, false, sh, r, c, -1, -1, !ordExec);
 
 
 
