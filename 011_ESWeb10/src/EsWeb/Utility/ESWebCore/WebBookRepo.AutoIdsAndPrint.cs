@@ -156,7 +156,7 @@ namespace EsWeb.Utility.ESWebCore
             else
             {
                 iR = r - ConvertHelper.ToInt32(oCell.mergedR);
-                oSrcCell = arrTab[iR][c - ConvertHelper.ToInt32(oCell.mergedC)];
+                oSrcCell = Util.GetCell(arrTab[iR], c - ConvertHelper.ToInt32(oCell.mergedC));
                 if (string.IsNullOrWhiteSpace(oSrcCell.colSpan))
                 {
                     return false;
