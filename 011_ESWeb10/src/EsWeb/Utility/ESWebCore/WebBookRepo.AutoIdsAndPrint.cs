@@ -38,7 +38,7 @@ namespace EsWeb.Utility.ESWebCore
             // arrTrOld, and the copy loses its span and gets s = -5, which marks it as covered.
             if (!string.IsNullOrWhiteSpace(oCell.rowSpan))
             {
-                oSrcCell = arrTrOld[c];
+                oSrcCell = Util.GetCell(arrTrOld, c);
                 oCell.rowSpan = "";
                 oCell.s = (-5).ToString();
             }
