@@ -4,6 +4,7 @@ using System.Net.Http;
 using System.Net.WebSockets;
 using System.Text;
 using System.Threading;
+using System.Threading.Tasks;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Xunit;
@@ -240,6 +241,31 @@ namespace EsWeb.Tests
             using (var c = m_site.Client()) second = JObject.Parse(c.GetStringAsync(url).Result);
             Assert.True((int)first["ret"] == 0, first.ToString());
             Assert.EndsWith("60s", (string)second["msg"]);
+        }
+
+        /// <summary>
+        /// The push channel taken by many clients at once (each on its socket's thread): each registers its session and is
+        /// let go when it says it leaves.
+        /// </summary>
+        [Fact]
+        public void WebSocketPushLetsGoEachOfManyClientsAtOnce()
+        {
+            using (var c = m_site.Client()) c.GetAsync("api/mcp/WhoAmI").Wait(); // the push channel starts with the application
+            var leaves = new List<Task<WebSocketMessageType>>();
+            for (int i = 0; i < 100; i++) leaves.Add(ConnectAndLeave("many" + i));
+            Assert.All(Task.WhenAll(leaves).Result, t => Assert.Equal(WebSocketMessageType.Close, t));
+        }
+
+        async Task<WebSocketMessageType> ConnectAndLeave(string ses)
+        {
+            using (var ws = new ClientWebSocket())
+            {
+                await ws.ConnectAsync(new Uri("ws://127.0.0.1:5224/"), CancellationToken.None);
+                await ws.SendAsync(new ArraySegment<byte>(Encoding.UTF8.GetBytes("0|" + ses)), WebSocketMessageType.Text, true, CancellationToken.None);
+                await ws.SendAsync(new ArraySegment<byte>(Encoding.UTF8.GetBytes("1|" + ses)), WebSocketMessageType.Text, true, CancellationToken.None);
+                var r = ws.ReceiveAsync(new ArraySegment<byte>(new byte[256]), CancellationToken.None);
+                return await Task.WhenAny(r, Task.Delay(30000)) == r ? r.Result.MessageType : WebSocketMessageType.Text;
+            }
         }
     }
 }

@@ -49,18 +49,24 @@ namespace EsWeb
             {
                 socket.OnOpen = () =>
                 {
-                    IWebSocketConnection oIWebSocketConnection = null;
-                    if (m_oUserSocket.TryGetValue(socket.Addr(), out oIWebSocketConnection))
+                    lock (m_oUserSocket)
                     {
-                        m_oUserSocket.Remove(socket.Addr());
+                        IWebSocketConnection oIWebSocketConnection = null;
+                        if (m_oUserSocket.TryGetValue(socket.Addr(), out oIWebSocketConnection))
+                        {
+                            m_oUserSocket.Remove(socket.Addr());
+                        }
+                        m_oUserSocket.Add(socket.Addr(), socket);
                     }
-                    m_oUserSocket.Add(socket.Addr(), socket);
                 };
                 socket.OnClose = () =>
                 {
-                    m_oUserSocket.Remove(socket.Addr());
-                    KeyValuePair<string, string> item = m_oUserAddr.FirstOrDefault(q => q.Value == socket.Addr());
-                    StartTimerWaitTerminate(item.Key);
+                    lock (m_oUserSocket)
+                    {
+                        m_oUserSocket.Remove(socket.Addr());
+                        KeyValuePair<string, string> item = m_oUserAddr.FirstOrDefault(q => q.Value == socket.Addr());
+                        StartTimerWaitTerminate(item.Key);
+                    }
                 };
                 socket.OnMessage = message => DealRecMeg(message, socket.Addr());
             });
@@ -78,25 +84,33 @@ namespace EsWeb
                 {
                     //登陆后接收UserId
                     string userId = arr[1];
-                    if (m_oUserAddr.ContainsKey(userId))
+                    lock (m_oUserSocket)
                     {
-                        m_oUserAddr[userId] = addr;
-                    }
-                    else
-                    {
-                        m_oUserAddr.Add(userId, addr);
+                        if (m_oUserAddr.ContainsKey(userId))
+                        {
+                            m_oUserAddr[userId] = addr;
+                        }
+                        else
+                        {
+                            m_oUserAddr.Add(userId, addr);
+                        }
                     }
                 }
                 else if (arr[0] == "1")
                 {
-                    if (m_oUserSocket.ContainsKey(addr))
+                    IWebSocketConnection socket = null;
+                    lock (m_oUserSocket)
                     {
-                        KeyValuePair<string, string> item = m_oUserAddr.FirstOrDefault(q => q.Value == addr);
-                        m_oUserAddr.Remove(item.Key);
-                        IWebSocketConnection socket = m_oUserSocket[addr];
-                        m_oUserSocket.Remove(addr);
-                        socket.Close();
+                        if (m_oUserSocket.ContainsKey(addr))
+                        {
+                            KeyValuePair<string, string> item = m_oUserAddr.FirstOrDefault(q => q.Value == addr);
+                            m_oUserAddr.Remove(item.Key);
+                            socket = m_oUserSocket[addr];
+                            m_oUserSocket.Remove(addr);
+                        }
                     }
+                    // Closed outside the lock: the close handshake waits for the client.
+                    if (socket != null) socket.Close();
                 }
             }
             catch
@@ -125,21 +139,24 @@ namespace EsWeb
 
                 String sId = sessionId.ToString();
                 String addr = "";
-                if (!m_oUserAddr.TryGetValue(sId, out addr))
+                lock (m_oUserSocket)
                 {
-                    return;
-                }
+                    if (!m_oUserAddr.TryGetValue(sId, out addr))
+                    {
+                        return;
+                    }
 
-                if (!_CheckNeedTerminate(addr))
-                {
-                    return;
-                }
+                    if (!_CheckNeedTerminate(addr))
+                    {
+                        return;
+                    }
 
-                if (m_oUserSocket.ContainsKey(addr))
-                {
-                    m_oUserSocket.Remove(addr);
+                    if (m_oUserSocket.ContainsKey(addr))
+                    {
+                        m_oUserSocket.Remove(addr);
+                    }
+                    m_oUserAddr.Remove(sId);
                 }
-                m_oUserAddr.Remove(sId);
 
                 TerminateSession(sId);
             }
@@ -187,13 +204,16 @@ namespace EsWeb
             {
                 try
                 {
-                    if (m_oUserAddr.ContainsKey(sesId))
+                    lock (m_oUserSocket)
                     {
-                        string addr = m_oUserAddr[sesId];
-                        if (m_oUserSocket.ContainsKey(addr) && m_oUserSocket[addr].IsAvailable)
+                        if (m_oUserAddr.ContainsKey(sesId))
                         {
-                            m_oUserSocket[addr].Send(msg);
-                            return true;
+                            string addr = m_oUserAddr[sesId];
+                            if (m_oUserSocket.ContainsKey(addr) && m_oUserSocket[addr].IsAvailable)
+                            {
+                                m_oUserSocket[addr].Send(msg);
+                                return true;
+                            }
                         }
                     }
                 }
