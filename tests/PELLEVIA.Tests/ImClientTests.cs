@@ -1,5 +1,7 @@
 using System;
 using System.Collections.Concurrent;
+using System.Collections.Generic;
+using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Reflection;
@@ -178,6 +180,65 @@ namespace ES_Tests
             while (received.TryTake(out logout, 5000) && logout.MsgInfo.ESop != CESEnum_IMesop.esopLogout) { }
             Assert.NotNull(logout);
             Assert.Equal(me.Id + ":" + EsDatabase.AppDb.ToLower(), logout.MsgInfo.StopSesIds);
+        }
+
+        /// <summary>When the IM server drops the connection, the main window's dialogs (the failed send's error, then the
+        /// question whether to log in again) open on its own thread; OK ends it with Retry, so the login form comes back.</summary>
+        [Fact]
+        public void AsksToLogInAgainWhenTheServerDrops()
+        {
+            ESUser me = db.NewUser("Pw-12345");
+            string imId = db.Dba("ESSystem").ExecQuery("select ImId from ES_ImUser where ESUserId = " + me.Id).get_fieldsText("ImId");
+            TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            new Thread(() => Serve(listener)) { IsBackground = true }.Start();
+            SettingsStore.SetTcpIpPort(((IPEndPoint)listener.LocalEndpoint).Port.ToString());
+
+            LoginForm login = new LoginForm();
+            login.Show();
+            ((Control)Field(login, "cboServer")).Text = "127.0.0.1";
+            ((Control)Field(login, "txtPort")).Text = "7777";
+            ((Control)Field(login, "cboUser")).Text = imId;
+            ((Control)Field(login, "txtPwd")).Text = "Pw-12345";
+
+            Thread uiThread = Thread.CurrentThread;
+            MainForm main = null;
+            bool asked = false, onMainThread = true;
+            HashSet<Form> answered = new HashSet<Form>();
+            DateTime deadline = DateTime.Now.AddSeconds(90);
+            System.Windows.Forms.Timer timer = new System.Windows.Forms.Timer { Interval = 200 };
+            timer.Tick += (s, e) =>
+            {
+                if (main == null && AppState.CurrentClient != null && AppState.CurrentClient.Visible)
+                {
+                    main = AppState.CurrentClient;
+                    client.Close();
+                }
+                foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => (f is frmPub_EchoError || f is ReconnectDialog) && answered.Add(f)).ToArray())
+                {
+                    asked |= f is ReconnectDialog;
+                    f.BeginInvoke(new Action(() =>
+                    {
+                        onMainThread &= Thread.CurrentThread == uiThread;
+                        if (f is ReconnectDialog) Call(f, "btnOk_Click", f, EventArgs.Empty); else f.Close();
+                    }));
+                }
+                if (main != null && DateTime.Now > deadline)
+                {
+                    timer.Stop();
+                    Call(main, "reLoginItem_Click", main, EventArgs.Empty);
+                    main.Close();
+                }
+            };
+            timer.Start();
+            Call(login, "btnLogin_Click", login, EventArgs.Empty);
+            timer.Stop();
+
+            Assert.True(asked);
+            Assert.True(onMainThread, "a dialog opened on the connection monitor's thread");
+            Assert.Equal(DialogResult.Retry, main.DialogResult);
+            Assert.True(login.Visible);
+            login.Close();
         }
     }
 }

@@ -127,31 +127,34 @@ namespace PELLEVIA
 			userLink.Text = AppState.CurrentUser.DispName + UiTranslator.Translate("416", "（离线）");
 		}
 		/// <summary>
-		/// Runs on a background thread and polls the socket every 10 seconds. On loss it marks the
-		/// user offline and shows a login dialog; OK sets Retry so ShowMainDialog returns Retry to
-		/// its caller.
+		/// Runs on a background thread and every 10 seconds has the window's thread poll the socket.
+		/// On loss it marks the user offline and shows a login dialog; OK sets Retry so
+		/// ShowMainDialog returns Retry to its caller.
 		/// </summary>
 		private void MonitorConnection()
 		{
 			while (true)
 			{
 				Thread.Sleep(10000);
-				if (!AppState.ImSocket.SendInitialMessage())
+				base.Invoke(new MethodInvoker(delegate
 				{
-					try
+					if (!AppState.ImSocket.SendInitialMessage())
 					{
-						SetOnline(false);
-						ReconnectDialog loginDialog = new ReconnectDialog();
-						if (loginDialog.ShowReconnectDialog() == DialogResult.OK)
+						try
 						{
-							base.DialogResult = DialogResult.Retry;
+							SetOnline(false);
+							ReconnectDialog loginDialog = new ReconnectDialog();
+							if (loginDialog.ShowReconnectDialog() == DialogResult.OK)
+							{
+								base.DialogResult = DialogResult.Retry;
+							}
+						}
+						catch (Exception exception)
+						{
+							MessageHelper.ReportError(null, -1, exception.Message, "");
 						}
 					}
-					catch (Exception exception)
-					{
-						MessageHelper.ReportError(null, -1, exception.Message, "");
-					}
-				}
+				}));
 			}
 		}
 		private void MainForm_FormClosing(object sender, FormClosingEventArgs e)
