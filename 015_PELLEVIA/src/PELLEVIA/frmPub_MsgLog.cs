@@ -239,10 +239,10 @@ namespace PELLEVIA
     [MethodImpl(MethodImplOptions.NoInlining)]
     private int GetUid(string n)
     {
-      // The id is the text after the last '-', or the whole name if there is none. int.Parse
-      // throws unless that text is all digits.
+      // The id is the text after the last '-', or the whole name if there is none, less the
+      // letter prefix of this dialog's contact keys ("OU" or "U").
       string[] parts = n.Split('-');
-      return int.Parse(parts[parts.Length - 1]);
+      return int.Parse(parts[parts.Length - 1].TrimStart('O', 'U'));
     }
 
     [MethodImpl(MethodImplOptions.NoInlining)]
