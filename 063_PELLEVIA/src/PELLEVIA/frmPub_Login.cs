@@ -259,8 +259,16 @@ namespace PELLEVIA
             }
             else if (Global.g_user.UType == CESEnum_UserType.ldapUser)
             {
-                if (!ValiLDAPUser(txtPwd.Text))
+                try
+                {
+                    if (!ValiLDAPUser(txtPwd.Text))
+                        return;
+                }
+                catch (Exception ex)
+                {
+                    ErrorControl.EchoError(this, -1, ex.Message, "");
                     return;
+                }
             }
             try
             {
