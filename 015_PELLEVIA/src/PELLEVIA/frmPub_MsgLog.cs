@@ -55,7 +55,7 @@ namespace PELLEVIA
         this.tvUsers.ShowPlusMinus = false;
         this.tvUsers.Clear();
         // The tree is cleared and rebuilt on every load, so node keys stay unique.
-        this.tvUsers.AddNode("0", ResourceControl.LoadResString(30080), "", "1", "", false, false, false, new Color());
+        this.tvUsers.AddNode("OSYS", ResourceControl.LoadResString(30080), "", "1", "", false, false, false, new Color());
         this.LoadOftenUsers();
         this.LoadGrp();
         this.LoadGrpUsers();
